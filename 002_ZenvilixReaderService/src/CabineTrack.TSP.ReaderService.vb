@@ -119,7 +119,7 @@ Public Class SvcMain
             AppLogger.LogMsgUncond(LogLevel.DebugVerbose, "OnStart - {0} v{1}", My.Application.Info.Title, My.Application.Info.Version.ToString())
 
             'Force the Zenvilix128 TagStruct class to be registered into the Tag Factory
-            NAPEX.CabineTrack.TagStructure.Zenvilix128Factory.Register()
+            MELLELIO.CabineTrack.TagStructure.Zenvilix128Factory.Register()
 
             'Instantiate the Service Host
             ' with a reference to the implementing type (the concrete class).

@@ -296,7 +296,7 @@ Partial Public Class clsSystemManager
                 Select Case RFIDReaderCtrlState
                     Case LLRPControl.CtrlState.Idle
                         Call Check_AllReadersIdle()
-                    Case LLRPControl.CtrlState.Starting, LLRPControl.CtrlState.Initializing
+                    Case LLRPControl.CtrlState.Initializing
                         AppLogger.LogMsg(LogLevel.Info,
                          "SystemManager.Handle_mRFIDCtrl5ReaderStatusChange Start ReaderStartupExpire ")
                 End Select
@@ -355,7 +355,7 @@ Partial Public Class clsSystemManager
                     For Each tagAct As LLRPControl.TagActivity In TagList
                         If Not mTagMgrReader5.isTagInList(tagAct.SerializedTIDString) Then
                             ' Only an Added result goes on. Any other status skips the tag.
-                            If mTagMgrReader5.AddTag(tagAct.SerializedTIDString) = TagAddStatus.Added Then
+                            If mTagMgrReader5.AddTag(tagAct.SerializedTIDString) = TagManager.TagStatus.New Then
                                 Try
                                     uid = Zenvilix128.TryConvertTagHexToZenvilix128(tagAct.EPCTag.GetHexStringFull)
                                 Catch ex As Exception
@@ -493,7 +493,7 @@ Partial Public Class clsSystemManager
                     mLicensedReaderNum = 4
                 End If
 
-                If App.Configuration.Reader5_IO_Enabled Then
+                If App.Configuration.Reader5_Enabled Then
                     If mRFIDCtrl5 IsNot Nothing AndAlso mLicensedReaderNum = 4 Then
                         ' Reset to 0 so the next call starts again from reader 1.
                         mLicensedReaderNum = Nothing

@@ -322,9 +322,9 @@ Partial Public Class clsSystemManager
                 Select Case RFIDReaderCtrlState
                     Case LLRPControl.CtrlState.Idle
                         Check_AllReadersIdle()
-                        If mCurState = SysState.SystemStartup Then
+                        If mCurState = SysState.Startup Then
                         End If
-                    Case LLRPControl.CtrlState.WaitForConnection, LLRPControl.CtrlState.Connecting
+                    Case LLRPControl.CtrlState.Initializing
                         AppLogger.LogMsg(LogLevel.DebugMsg, "SystemManager.Handle_mRFIDCtrl1ReaderStatusChange Start REaderStartupExpire ")
                 End Select
             End If
@@ -372,7 +372,7 @@ Partial Public Class clsSystemManager
                         ' from AddTag leads to an observation, so a tag another reader added
                         ' between these two calls is skipped here.
                         If Not mTagMgrReader1.isTagInList(newTag.SerializedTIDString) Then   'check if in active tag list first 
-                            If mTagMgrReader1.AddTag(newTag.SerializedTIDString) = TagManager.AddStatus.Success Then  ' check in case two readers read tag simulataneously meaning it would be in the early session array)
+                            If mTagMgrReader1.AddTag(newTag.SerializedTIDString) = TagManager.TagStatus.New Then  ' check in case two readers read tag simulataneously meaning it would be in the early session array)
                                 ' Create tag structure and check to make sure it is valid and transform it to our tag standard
                                 Try
                                     ' Conversion errors are swallowed so that one unreadable tag

@@ -272,7 +272,7 @@ Partial Public Class clsSystemManager
                 Select Case RFIDReaderCtrlState
                     Case LLRPControl.CtrlState.Idle
                         Check_AllReadersIdle()
-                    Case LLRPControl.CtrlState.Connected, LLRPControl.CtrlState.Connecting
+                    Case LLRPControl.CtrlState.Initializing
                         AppLogger.LogMsg(LogLevel.Internals, "SystemManager.Handle_mRFIDCtrl1ReaderStatusChange Start REaderStartupExpire ")
                 End Select
             End If
@@ -329,7 +329,7 @@ Partial Public Class clsSystemManager
                     'Only handle tag if it has not been seen in the time period
                     If Not mTagMgrReader2.isTagInList(t.SerializedTIDString) Then
                         'We add the tag to the list, this should always happen since we just checked if it was in the list
-                        If mTagMgrReader2.AddTag(t.SerializedTIDString) = MetaRead.TagResult.ADDED_OK Then
+                        If mTagMgrReader2.AddTag(t.SerializedTIDString) = TagManager.TagStatus.New Then
                             'Tag was successfully added, build the observation and send it to the core for logging
                             Try
                                 mTag = Zenvilix128.TryConvertTagHexToZenvilix128(t.EPCTag.GetHexStringFull)
@@ -385,7 +385,7 @@ Partial Public Class clsSystemManager
     Private Sub mRFIDCtrl2_InputChanged(ByVal Port As Integer, ByVal newState As Integer)
         Try
             Select Case Port
-                Case LLRPControl.CtrlInput.Sensor
+                Case 1 ' sensor
                     ' The code treats -1 on the sensor port as the triggered state; other values
                     ' are ignored.
                     If newState = -1 Then
@@ -394,7 +394,7 @@ Partial Public Class clsSystemManager
                         Me.mRFIDCtrl2.EnableRead(LLRPControl.CtrlEventId.EnableRead)
                         mReaderScanTimer2.Start()
                     End If
-                Case LLRPControl.CtrlInput.Activity
+                Case 2 ' activity
             End Select
 
         Catch ex As Exception

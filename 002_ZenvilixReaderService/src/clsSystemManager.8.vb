@@ -1,5 +1,5 @@
 Imports RenleTro.CabineTrack.Zenvilix.Core
-Imports NAPEX.CabineTrack.TagStructure
+Imports MELLELIO.CabineTrack.TagStructure
 Imports RenleTro.Logger
 Imports RenleTro.Threading
 Imports Westwind.Utilities
@@ -249,7 +249,7 @@ Partial Public Class clsSystemManager
                 Select Case RFIDReaderCtrlState
                     Case LLRPControl.CtrlState.Idle
                         Check_AllReadersIdle()
-                    Case LLRPControl.CtrlState.CtrlStarting, LLRPControl.CtrlState.CtrlRunning
+                    Case LLRPControl.CtrlState.Initializing, LLRPControl.CtrlState.Running
                         AppLogger.LogMsg(LogLevel.Debug, "SystemManager.Handle_mRFIDCtrl3ReaderStatusChange Start REaderStartupExpire ")
                 End Select
             End If
@@ -308,7 +308,7 @@ Partial Public Class clsSystemManager
                         If mTagMgrReader3.isTagInList(_TA.SerializedTIDString) = False Then
                             ' check if the tag is in frequent request queue
                             Dim reqResult = mTagMgrReader3.AddTag(_TA.SerializedTIDString)
-                            If reqResult = TagManager.TagRequestResult.RequestOK Then
+                            If reqResult = TagManager.TagStatus.New Then
 
                                 ' check if this tag is a BT128 format tag...
                                 Try

@@ -13,8 +13,6 @@ Imports RenleTro.RFID.EPCglobal
 Partial Public Class clsSystemManager
     Inherits RenleTro.Threading.ThreadManager
 
-    Private Const WAKEUP_INTERVAL_MS As Int32 = 100
-
     'Reader Startup Expire Timers
 
 
@@ -289,7 +287,7 @@ Partial Public Class clsSystemManager
                     Case LLRPControl.CtrlState.Idle
                         Check_AllReadersIdle()
 
-                    Case LLRPControl.CtrlState.Connected, LLRPControl.CtrlState.Disconnected
+                    Case LLRPControl.CtrlState.Initializing, LLRPControl.CtrlState.Faulted
                         LogMsg(LogLevel.DEBUG, "SystemManager.Handle_mRFIDCtrl4ReaderStatusChange Start REaderStartupExpire ")
                 End Select
             End If
@@ -344,7 +342,7 @@ Partial Public Class clsSystemManager
                         ' logging.
                         If Not mTagMgrReader4.isTagInList(Tag.SerializedTIDString) Then
                             Select Case mTagMgrReader4.AddTag(Tag.SerializedTIDString)
-                                Case TagManager.TagManagerAddResp.Success
+                                Case TagManager.TagStatus.New
                                     ' A failed conversion is ignored. The observation then falls
                                     ' back to the raw EPC hex with IdType and UnitId of 0.
                                     Try
