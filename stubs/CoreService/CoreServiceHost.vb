@@ -62,7 +62,8 @@ Public Class CoreServiceStandIn
     End Sub
 
     Public Function LogObservation(AuthToken As String, Obs As Observation) As CoreResponse Implements ICoreService.LogObservation
-        Return TokenRefused("LogObservation " & If(Obs Is Nothing, "", Obs.EPC), AuthToken)
+        Return TokenRefused(If(Obs Is Nothing, "LogObservation", String.Format("LogObservation EPC {0} TID {1} antenna {2} RSSI {3} portal {4} type {5} IdType {6} UnitId {7}",
+                                                Obs.EPC, Obs.TID, Obs.Antenna, Obs.RSSI, Obs.PortalName, Obs.ObsType, Obs.IdType, Obs.UnitId)), AuthToken)
     End Function
 
     Public Function GetAntennaListByStation(StationName As String) As List(Of AntennaMaster) Implements ICoreService.GetAntennaListByStation

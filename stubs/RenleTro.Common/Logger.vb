@@ -59,8 +59,11 @@ Namespace RenleTro.Logger
     Public Module AppLogger
         Private ReadOnly mLoggers As New List(Of LoggerBase)
 
+        ''' <summary>Adds a logger; a FileLogger takes the place of one already writing the same file.</summary>
         Public Sub Add(logger As LoggerBase)
+            Dim file = TryCast(logger, FileLogger)
             SyncLock mLoggers
+                If file IsNot Nothing Then mLoggers.RemoveAll(Function(l) TypeOf l Is FileLogger AndAlso DirectCast(l, FileLogger).FileName = file.FileName)
                 mLoggers.Add(logger)
             End SyncLock
         End Sub
