@@ -3,7 +3,6 @@
 # Ends with the line "N passed, N failed"; exits non-zero when a build or a test fails.
 set -u
 cd "$(dirname "$0")"
-export MONO_IOMAP=all
 if ! dotnet build Zenvilix.sln -nodeReuse:false -v q -nologo; then
   echo "build failed"; echo "0 passed, 1 failed"; exit 1
 fi

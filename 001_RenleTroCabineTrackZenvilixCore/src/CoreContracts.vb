@@ -66,96 +66,33 @@ End Class
 <Serializable>
 Public Class ScanObservationResponse
     Inherits CoreMessage
-
-    Public Sub New()
-        'BLANK
-    End Sub
-
-    Public Sub New(ErrCode As ErrorCode, ErrMsg As String)
-        MyBase.New(ErrCode, ErrMsg)
-    End Sub
-
-    <DataMember(Order:=0)>
-    Public EPC As String
-
 End Class
 
 <DataContract>
 <Serializable>
 Public Class lstScanObservationResponse
     Inherits CoreMessage
-
-    Public Sub New()
-        'BLANK
-    End Sub
-
-    Public Sub New(ErrCode As ErrorCode, ErrMsg As String)
-        MyBase.New(ErrCode, ErrMsg)
-    End Sub
-
-    <DataMember(Order:=0)>
-    Public ScanObservationList As List(Of ScanObservationResponse)
-
 End Class
 
 <DataContract>
 <Serializable>
 Public Class TableMaster
-
-    <DataMember(Order:=0)>
-    Public RecordId As Integer
-
-    <DataMember(Order:=1)>
-    Public TableName As String
-
-    <DataMember(Order:=2)>
-    Public TimeStamp As DateTime
-
 End Class
 
 <DataContract>
 <Serializable>
 Public Class CoreTableMasterResponse
     Inherits CoreMessage
-
-    Public Sub New()
-        'BLANK
-    End Sub
-
-    Public Sub New(ErrCode As ErrorCode, ErrMsg As String)
-        MyBase.New(ErrCode, ErrMsg)
-    End Sub
-
-    <DataMember(Order:=0)>
-    Public TableMasterList As List(Of TableMaster)
-
 End Class
 
 <DataContract>
 <Serializable>
 Public Class StationStatus
-
-    <DataMember(Order:=0)>
-    Public StationName As String
-
-    <DataMember(Order:=1)>
-    Public Status As String
-
 End Class
 
 <DataContract>
 <Serializable>
 Public Class StationMaster
-
-    <DataMember(Order:=0)>
-    Public StationName As String
-
-    <DataMember(Order:=1)>
-    Public StationType As String
-
-    <DataMember(Order:=2)>
-    Public Port As Integer
-
 End Class
 
 ''' <summary>
@@ -186,18 +123,6 @@ End Class
 <Serializable>
 Public Class RFIDTagReadInfoResponse
     Inherits CoreMessage
-
-    Public Sub New()
-        'BLANK
-    End Sub
-
-    Public Sub New(ErrCode As ErrorCode, ErrMsg As String)
-        MyBase.New(ErrCode, ErrMsg)
-    End Sub
-
-    <DataMember(Order:=0)>
-    Public TagReadList As List(Of RFIDTagReadInfo)
-
 End Class
 
 Public Delegate Sub RFIDTagReadDelegate(RFIDTagRead_Info As RFIDTagReadInfo)

@@ -441,8 +441,8 @@ Partial Public Class clsSystemManager
             If Not mCoreAuthenticated Then
                 If App.Configuration.Reader1_Enabled Then
                     ' Matches only when the counter is 0, that is, at the start or after the chain
-                    ' has wrapped.
-                    If mRFIDCtrl1 IsNot Nothing And mLicensedReaderNum = Nothing Then
+                    ' has wrapped, and reader 1 is Idle, so its key is known.
+                    If mRFIDCtrl1 IsNot Nothing And RFIDCtrlState1 = LLRPControl.CtrlState.Idle And mLicensedReaderNum = Nothing Then
                         'Check to see if this is configured with enough reader licensing
                         mLicensedReaderNum = 1
                         AppLogger.LogMsg(LogLevel.Info,

@@ -1,0 +1,63 @@
+Imports System.Reflection
+Imports System.ServiceModel
+
+''' <summary>The stand-ins the service start and stop test runs against.</summary>
+Public Class StartStopFixture
+    Implements IDisposable
+
+    Public Core, G400, Reader1, Reader2 As StandIn
+
+    Public Sub New()
+        Try
+            Core = StandIn.Core()
+            G400 = StandIn.G400()
+            Reader1 = StandIn.Reader("127.0.0.11", "TEST-R1", "02-00-00-00-00-11")
+            Reader2 = StandIn.Reader("127.0.0.12", "TEST-R2", "02-00-00-00-00-12")
+        Catch
+            Dispose()
+            Throw
+        End Try
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each S In {Reader1, Reader2, G400, Core}
+            If S IsNot Nothing Then S.Dispose()
+        Next
+    End Sub
+End Class
+
+Public Class ServiceStartStopTests
+    Implements IClassFixture(Of StartStopFixture)
+
+    Private ReadOnly F As StartStopFixture
+
+    Public Sub New(Fixture As StartStopFixture)
+        F = Fixture
+    End Sub
+
+    <Fact>
+    Public Sub OnStartOpensTheHostAndStartsTheManagerOnStopTurnsTheLightsOffAndClosesTheReaders()
+        Dim Svc As New SvcMain()
+        Dim Host = Function() DirectCast(GetType(SvcMain).GetField("mReaderSvcHost", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Svc), ServiceHost)
+        Dim Mark1 = F.Reader1.Mark, Mark2 = F.Reader2.Mark
+
+        GetType(SvcMain).GetMethod("OnStart", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Svc, {New String() {}})
+        Try
+            Assert.Equal(CommunicationState.Opened, Host().State)
+            F.G400.WaitFor("output 2 (red) -> On")
+            F.Reader1.WaitFor("ENABLE_EVENTS_AND_REPORTS", Mark1)
+            F.Reader2.WaitFor("ENABLE_EVENTS_AND_REPORTS", Mark2)
+            F.Core.WaitFor("AuthenticateStation")
+        Finally
+            Dim LightsMark = F.G400.Mark
+            GetType(SvcMain).GetMethod("OnStop", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Svc, Nothing)
+            Assert.Equal(CommunicationState.Closed, Host().State)
+            For Each Light In {"green", "amber", "red"}
+                F.G400.WaitFor($"({Light}) -> Off", LightsMark)
+            Next
+            F.Reader1.WaitFor("CLOSE_CONNECTION", Mark1)
+            F.Reader2.WaitFor("CLOSE_CONNECTION", Mark2)
+        End Try
+    End Sub
+
+End Class
