@@ -4,10 +4,10 @@
 Namespace RenleTro.RFID.EPCglobal.LLRP
 
     ''' <summary>
-    ''' Index to transmit power in dBm. Add takes the LLRP value, hundredths of a dBm.
+    ''' Index to a value in dBm, as a reader's capability table lists them.
     ''' </summary>
-    Public Class TransmitPowerTable
-        Private ReadOnly mEntries As New SortedDictionary(Of UInt16, Double)
+    Public MustInherit Class DbmTable
+        Protected ReadOnly mEntries As New SortedDictionary(Of UInt16, Double)
 
         Public ReadOnly Property Count As Integer
             Get
@@ -19,29 +19,14 @@ Namespace RenleTro.RFID.EPCglobal.LLRP
             mEntries.Clear()
         End Sub
 
-        Public Sub Add(Index As UInt16, TransmitPowerValue As Int16)
-            mEntries(Index) = TransmitPowerValue / 100.0
-        End Sub
-
         ''' <summary>
-        ''' The index whose power is nearest to Power_dBm (the lower index on a tie); 0 when empty.
+        ''' The entry whose value is nearest to Value (the lower index on a tie); index 0 with Value
+        ''' itself when the table is empty.
         ''' </summary>
-        Public Function GetTxPowerIndex(Power_dBm As Double) As UInt16
-            Return Closest(mEntries, Power_dBm).Key
-        End Function
-
-        ''' <summary>
-        ''' The table's power nearest to Power_dBm; Power_dBm itself when the table is empty.
-        ''' </summary>
-        Public Function FindClosestTxPower(Power_dBm As Double) As Double
-            If mEntries.Count = 0 Then Return Power_dBm
-            Return Closest(mEntries, Power_dBm).Value
-        End Function
-
-        Friend Shared Function Closest(Entries As SortedDictionary(Of UInt16, Double), Value As Double) As KeyValuePair(Of UInt16, Double)
+        Protected Function Closest(Value As Double) As KeyValuePair(Of UInt16, Double)
             Dim Best As New KeyValuePair(Of UInt16, Double)(0, Value)
             Dim BestDiff As Double = Double.MaxValue
-            For Each Entry In Entries
+            For Each Entry In mEntries
                 Dim Diff As Double = Math.Abs(Entry.Value - Value)
                 If Diff < BestDiff Then
                     Best = Entry
@@ -53,40 +38,40 @@ Namespace RenleTro.RFID.EPCglobal.LLRP
     End Class
 
     ''' <summary>
+    ''' Index to transmit power in dBm. Add takes the LLRP value, hundredths of a dBm.
+    ''' </summary>
+    Public Class TransmitPowerTable
+        Inherits DbmTable
+
+        Public Sub Add(Index As UInt16, TransmitPowerValue As Int16)
+            mEntries(Index) = TransmitPowerValue / 100.0
+        End Sub
+
+        Public Function GetTxPowerIndex(Power_dBm As Double) As UInt16
+            Return Closest(Power_dBm).Key
+        End Function
+
+        Public Function FindClosestTxPower(Power_dBm As Double) As Double
+            Return Closest(Power_dBm).Value
+        End Function
+    End Class
+
+    ''' <summary>
     ''' Index to receive sensitivity in dBm.
     ''' </summary>
     Public Class ReceiveSensitivityTable
-        Private ReadOnly mEntries As New SortedDictionary(Of UInt16, Double)
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mEntries.Count
-            End Get
-        End Property
-
-        Public Sub Clear()
-            mEntries.Clear()
-        End Sub
+        Inherits DbmTable
 
         Public Sub Add(Index As UInt16, ReceiveSensitivityValue As Int16)
             mEntries(Index) = ReceiveSensitivityValue
         End Sub
 
-        ''' <summary>
-        ''' The index whose sensitivity is nearest to Sensitivity_dBm (the lower index on a tie); 0
-        ''' when empty.
-        ''' </summary>
         Public Function GetRxSensitivityIndex(Sensitivity_dBm As Integer) As UInt16
-            Return TransmitPowerTable.Closest(mEntries, Sensitivity_dBm).Key
+            Return Closest(Sensitivity_dBm).Key
         End Function
 
-        ''' <summary>
-        ''' The table's sensitivity nearest to Sensitivity_dBm; Sensitivity_dBm itself when the
-        ''' table is empty.
-        ''' </summary>
         Public Function FindClosestRxSensitivity(Sensitivity_dBm As Integer) As Integer
-            If mEntries.Count = 0 Then Return Sensitivity_dBm
-            Return CInt(TransmitPowerTable.Closest(mEntries, Sensitivity_dBm).Value)
+            Return CInt(Closest(Sensitivity_dBm).Value)
         End Function
     End Class
 

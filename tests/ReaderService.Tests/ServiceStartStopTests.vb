@@ -1,8 +1,8 @@
 Imports System.Reflection
 Imports System.ServiceModel
 
-''' <summary>The stand-ins the service start and stop test runs against.</summary>
-Public Class StartStopFixture
+''' <summary>The stand-ins: Core, G400 board, readers 1 and 2 on the test addresses.</summary>
+Public Class StandInsFixture
     Implements IDisposable
 
     Public Core, G400, Reader1, Reader2 As StandIn
@@ -19,7 +19,7 @@ Public Class StartStopFixture
         End Try
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
         For Each S In {Reader1, Reader2, G400, Core}
             If S IsNot Nothing Then S.Dispose()
         Next
@@ -27,11 +27,11 @@ Public Class StartStopFixture
 End Class
 
 Public Class ServiceStartStopTests
-    Implements IClassFixture(Of StartStopFixture)
+    Implements IClassFixture(Of StandInsFixture)
 
-    Private ReadOnly F As StartStopFixture
+    Private ReadOnly F As StandInsFixture
 
-    Public Sub New(Fixture As StartStopFixture)
+    Public Sub New(Fixture As StandInsFixture)
         F = Fixture
     End Sub
 

@@ -2,24 +2,19 @@ Imports System.Reflection
 Imports System.Threading
 
 ''' <summary>
-''' The stand-ins (Core, G400 board, readers 1 and 2 on the test addresses) and one started system manager,
+''' The stand-ins and one started system manager,
 ''' shared by the tests of <see cref="StationTests"/>. Ready once the licence chain has tried reader 2's key.
 ''' </summary>
 Public Class StationFixture
-    Implements IDisposable
+    Inherits StandInsFixture
 
     Public Const KEY1 As String = "TEST-R1|02-00-00-00-00-11"
     Public Const KEY2 As String = "TEST-R2|02-00-00-00-00-12"
 
-    Public Core, G400, Reader1, Reader2 As StandIn
     Public Manager As clsSystemManager
 
     Public Sub New()
         Try
-            Core = StandIn.Core()
-            G400 = StandIn.G400()
-            Reader1 = StandIn.Reader("127.0.0.11", "TEST-R1", "02-00-00-00-00-11")
-            Reader2 = StandIn.Reader("127.0.0.12", "TEST-R2", "02-00-00-00-00-12")
             Manager = New clsSystemManager()
             Manager.Start()
             Core.WaitFor($"AuthenticateStation '{KEY2}': refused", Timeout_ms:=40000)
@@ -34,11 +29,9 @@ Public Class StationFixture
         Return GetType(clsSystemManager).GetField(Name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Manager)
     End Function
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         If Manager IsNot Nothing Then Manager.ShutdownWithWait(15000)
-        For Each S In {Reader1, Reader2, G400, Core}
-            If S IsNot Nothing Then S.Dispose()
-        Next
+        MyBase.Dispose()
     End Sub
 End Class
 
