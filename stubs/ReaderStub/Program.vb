@@ -10,7 +10,7 @@ Module Program
         "Usage: ReaderStub.exe [address] [port] [--serial S] [--mac 02-00-00-00-00-01] [--antennas N]" & vbLf &
         "         [--txpower from:to:step|list] [--rxsens from:to:step|list] [--model N] [--firmware V] [--tags FILE]" & vbLf &
         "  address defaults to 127.0.0.1 (loopback only), port to 5084; other defaults are in ReaderStub.exe.config." & vbLf &
-        "Console: a tag line 'EPC-hex [antenna] [rssi] [TID-hex]' reports that tag while a ROSpec is enabled;" & vbLf &
+        "Console: a tag line 'EPC-hex [antenna] [rssi] [TID-hex]' (EPC - for an empty one) reports that tag while a ROSpec is enabled;" & vbLf &
         "  'gpi <port> high|low' sends a GPI event; 'status' lists the ROSpecs; 'help' shows this."
 
     ''' <summary>

@@ -360,12 +360,12 @@ Public Class Reader
     End Sub
 
     ''' <summary>
-    ''' Line: EPC hex [antenna] [rssi] [TID hex]. Reported only while a ROSpec is enabled and on
+    ''' Line: EPC hex (- for an empty EPC) [antenna] [rssi] [TID hex]. Reported only while a ROSpec is enabled and on
     ''' one of its antennas (all of them when it names none); with no antenna given, its first one.
     ''' </summary>
     Public Sub ReportTag(Line As String)
         Dim Words As String() = Line.Split({" "c, vbTab(0)}, StringSplitOptions.RemoveEmptyEntries)
-        Dim EPC As UInt16() = HexWords(Words(0))
+        Dim EPC As UInt16() = If(Words(0) = "-", New UInt16() {}, HexWords(Words(0)))
         Dim Antenna As UInt16 = 0
         Dim RSSI As SByte = -60
         Dim TID As UInt16() = If(Words.Length > 3, HexWords(Words(3)), {})
