@@ -22,4 +22,18 @@ Public Class CoreRulesTests
         Assert.Equal("ErrCode: GENERAL_ERROR - Message: No Response from Core.", reply.ToString())
     End Sub
 
+    <Fact>
+    Public Sub APushedReadIsRaisedAsTheSharedRFIDTagReadEvent()
+        Dim seen As RFIDTagReadInfo = Nothing
+        Dim handler As RFIDTagReadDelegate = Sub(info) seen = info
+        AddHandler CoreCallbackHandler.RFIDTagReadEvent, handler
+        Try
+            Dim read As New RFIDTagReadInfo With {.EPC = "300833B2DDD9014000000001"}
+            DirectCast(New CoreCallbackHandler(), ICoreServiceEvents).RFIDTagRead(read)
+            Assert.Same(read, seen)
+        Finally
+            RemoveHandler CoreCallbackHandler.RFIDTagReadEvent, handler
+        End Try
+    End Sub
+
 End Class
