@@ -138,12 +138,13 @@ Public Class SvcMain
 
             'Instantiate the System Manager.
             mSysMgr = New clsSystemManager()
-            ' The manager starts only after Open succeeds. If any earlier step throws, the Catch
-            ' logs it, mSysMgr stays Nothing, and OnStart still returns normally.
+            ' The manager starts only after Open succeeds. If any step throws, the Catch logs it
+            ' and throws it on, so the service does not report itself running.
             mSysMgr.Start()
 
         Catch ex As Exception
             AppLogger.LogMsgUncond(LogLevel.Error, "CabineTrack Customer Core: SvcMain: OnStart Error: {0}", ex.Message)
+            Throw
         End Try
     End Sub
 
@@ -154,8 +155,10 @@ Public Class SvcMain
     Protected Overrides Sub OnStop()
         EventLog.WriteEntry("OnStop", EventLogEntryType.Information)
 
-        'Close the ServiceProxy
-        mReaderSvcHost.Close()
+        'Close the ServiceProxy; a host that faulted while opening can only be aborted
+        If mReaderSvcHost IsNot Nothing Then
+            If mReaderSvcHost.State = CommunicationState.Faulted Then mReaderSvcHost.Abort() Else mReaderSvcHost.Close()
+        End If
 
         ' Stop Worker Threads
         ThreadManager.ShutdownThreads(5000, mSysMgr)

@@ -279,6 +279,12 @@ Public Class DBManagerLocal
                                 ' collection must be emptied first. Without this, AddWithValue
                                 ' would append a second parameter with the same name on each pass.
                                 sqlCmd.Parameters.Clear()
+                                ' The record carries no aisle settings: its station is the aisle, and
+                                ' the columns it has no value for get NULL.
+                                sqlCmd.Parameters.AddWithValue("@Aisle", iAM.StationName)
+                                sqlCmd.Parameters.AddWithValue("@AntennaConfig", DBNull.Value)
+                                sqlCmd.Parameters.AddWithValue("@AisleACLastUpdate", iAM.TimeStamp)
+                                sqlCmd.Parameters.AddWithValue("@UseSensors", DBNull.Value)
                                 sqlCmd.Parameters.AddWithValue("@Reader1Ant1Enabled", iAM.Reader1Ant1Enabled)
                                 sqlCmd.Parameters.AddWithValue("@Reader1Ant1Pwr", iAM.Reader1Ant1Pwr)
                                 sqlCmd.Parameters.AddWithValue("@Reader1Ant1Sens", iAM.Reader1Ant1Sens)
@@ -321,6 +327,7 @@ Public Class DBManagerLocal
                                 CurrRecCnt = sqlCmd.ExecuteNonQuery
                                 TotRecCnt += CurrRecCnt
                             Next
+                            bRetVal = True
 
                         Catch ex As Exception
                             bRetVal = False

@@ -283,13 +283,13 @@ Public Class LLRPControl
     Public Sub SetAntennaConfiguration(Config As AntennaConfig)
         If mAntennaConfig.Contains(Config.AntennaId) Then
             ' Change case:
-            Dim AStat As AntennaConfig = DirectCast(mAntennaConfig(Config.AntennaId), AntennaConfig)
+            Dim AStat As AntennaControl = DirectCast(mAntennaConfig(Config.AntennaId), AntennaControl)
             AStat.TxPower_dBm = Config.TxPower_dBm
-            AStat.RxSens_dBm = Config.RxSens_dBm
+            AStat.RxSensitivity_dBm = Config.RxSens_dBm
             AStat.Enabled = Config.Enabled
         Else
             ' New Antenna:
-            mAntennaConfig.Add(Config.AntennaId, Config)
+            SetAntennaConfiguration(Config.AntennaId, Config.Enabled, Config.TxPower_dBm, Config.RxSens_dBm)
         End If
     End Sub
 
@@ -404,6 +404,8 @@ Public Class LLRPControl
     Public Function DisableReadWithWait(Optional Timeout_ms As Integer = 1500) As Boolean
         Dim Result As Boolean = False
 
+        ' Only the disable asked for here may end the wait, not an earlier one.
+        mReadDisabled.Reset()
         DisableRead()
         If mReadDisabled.WaitOne(Timeout_ms) Then
             Result = True
@@ -556,6 +558,7 @@ Public Class LLRPControl
             Case CtrlEventId.DisableRead
                 If HandleDisableRead() = True Then
                     mReadEnabled = False
+                    mReadDisabled.Set()
                     ' Setting the state to CtrlState.Idle here is ok,
                     ' but it will be picked up by OnStateEntry.  Since
                     ' OnStateEntry will be triggered because the state
@@ -695,10 +698,9 @@ Public Class LLRPControl
             RaiseEvent ConnectionStatusChanged(True)
 
             ' mReadEnabled survives reconnects, so a reader that was reading before the drop goes
-            ' back to Running. The ROSpec itself is added only by HandleEnableRead or
-            ' HandleChangeAntennaSettings.
+            ' back to Running. InitDevice deleted its ROSpecs, so HandleEnableRead adds it again.
             If mReadEnabled = True Then
-                ChangeState(CtrlState.Running)
+                If HandleEnableRead() = True Then ChangeState(CtrlState.Running) Else ChangeState(CtrlState.Faulted)
 
             Else
                 ChangeState(CtrlState.Idle)
@@ -834,7 +836,6 @@ Public Class LLRPControl
                 End If
             End If
         Else
-            ErrMsg = DirectCast(Response, ERROR_MESSAGE)
             If ErrMsg IsNot Nothing Then
                 AppLogger.LogMsg(LogLevel.Error, "ReaderManager.EnableImpinjExtensions - ERROR_MSG: {0}:{1} - {2}",
                                  CUShort(ErrMsg.LLRPStatus.StatusCode),
@@ -984,7 +985,7 @@ Public Class LLRPControl
         ' In LLRP, antenna ID 0 applies this configuration to every antenna. Per-antenna settings
         ' from BuildROSpec travel inside the ROSpec instead.
         Dim AntennaConfig As AntennaConfiguration = New AntennaConfiguration(0)
-        AntennaConfig.RFReceiver.Add(New RFReceiver(1))
+        AntennaConfig.RFReceiver.Add(New RFReceiver(rx_SensitivityIndex))
         AntennaConfig.RFTransmitter.Add(New RFTransmitter(1, 0, tx_PowerIndex))
 
         Dim FastC1G2IC As New C1G2InventoryCommand(False)
@@ -1106,8 +1107,11 @@ Public Class LLRPControl
             If ROAccessReport IsNot Nothing Then
                 Dim TagEvtSize = ROAccessReport.TagReportData.Count
             End If
-            mTagEventQueue.Enqueue(ROAccessReport.TagReportData, 250)
+            If Not mTagEventQueue.Enqueue(ROAccessReport.TagReportData, 250) Then
+                AppLogger.LogMsg(LogLevel.Error, "LLRPControl: Tag report lost, the tag event queue is full")
+            End If
         Catch ex As Exception
+            AppLogger.LogMsg(LogLevel.Error, "LLRPControl: Tag report lost in OnROAccessReportReceived: {0}", ex.Message)
         End Try
     End Sub
 

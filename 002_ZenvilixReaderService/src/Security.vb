@@ -108,17 +108,17 @@ Module Security
 
 
     ''' <summary>
-    ''' Encrypts a string using the HMACSHA1 algorithm and Salt key.
+    ''' Encrypts a string using the HMACRIPEMD160 algorithm and Salt key.
     ''' </summary>
     ''' <param name="PlainTextString">String to encrypt</param>
     ''' <param name="Salt">Encryption salt</param>
-    ''' <returns>An HMACSHA1 hash of the string</returns>
+    ''' <returns>An HMACRIPEMD160 hash of the string</returns>
     ''' <remarks>Note the Salt value must be reused to compare a string value to the stored hash. This Salt value
     ''' is typically prepended to the encrypted string value for later retrieval</remarks>
     Public Function EncryptStringHMACRIPEMD160(PlainTextString As String, Salt As String) As String
         Dim StringBytes As Byte() = Encoding.UTF8.GetBytes(PlainTextString)
 
-        Dim Hasher = New HMACSHA1(Encoding.UTF8.GetBytes(Salt))
+        Dim Hasher = New HMACRIPEMD160(Encoding.UTF8.GetBytes(Salt))
         Return Convert.ToBase64String(Hasher.ComputeHash(StringBytes))
     End Function
 

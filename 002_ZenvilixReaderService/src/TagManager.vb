@@ -184,7 +184,9 @@ Public Class TagManager
         End Get
     End Property
     Public Sub ResetProductionCounter()
-        mProductionCounter = 0
+        SyncLock (mTagList)
+            mProductionCounter = 0
+        End SyncLock
     End Sub
     ''' <summary>
     ''' The remove timeout is tested before the duplicate window, so an expired tag reports New even
@@ -273,10 +275,11 @@ Public Class TagManager
                 'Get the Tag object from the tag list.
                 Dim TagInList As TagData = mTagList.Item(TagId)
 
+                ' A good tag leaves the count once, unless the count was reset since. The tag
+                ' stays in the table until purged.
+                If TagInList.GoodTag AndAlso mProductionCounter > 0 Then mProductionCounter -= 1
                 'Mark the tag as a Bad Tag
                 TagInList.GoodTag = False
-                ' Each call lowers the count by one. The tag stays in the table until purged.
-                mProductionCounter -= 1
 
             End If
         End SyncLock
@@ -297,6 +300,7 @@ Public Class TagManager
             Timestamp = DateTime.Now
             DuplicateTime = Timestamp
             Status = TagStatus.New
+            GoodTag = True
         End Sub
     End Class
 End Class

@@ -204,6 +204,8 @@ Partial Public Class clsSystemManager
             RemoveHandler mRFIDCtrl5.ConnectionStatusChanged, AddressOf mRFIDCtrl5_ConnectionStatusChanged
             RemoveHandler mRFIDCtrl5.StatusChange, AddressOf mRFIDCtrl5_StatusChange
             RemoveHandler mRFIDCtrl5.TagsObserved, AddressOf mRFIDCtrl5_RFIDTagsObserved
+            RemoveHandler mRFIDCtrl5.InputEvent, AddressOf mRFIDCtrl5_InputChanged
+            If mReaderScanTimer5 IsNot Nothing Then mReaderScanTimer5.Dispose()
 
             If mRFIDCtrl5.IsRunning Then
                 mRFIDCtrl5.ShutdownWithWait(500)
@@ -353,13 +355,13 @@ Partial Public Class clsSystemManager
                 uid = Nothing
                 If TagList.Count > 0 Then
                     For Each tagAct As LLRPControl.TagActivity In TagList
-                        If Not mTagMgrReader5.isTagInList(tagAct.SerializedTIDString) Then
+                        If mCoreCtrl IsNot Nothing AndAlso Not mTagMgrReader5.isTagInList(tagAct.SerializedTIDString) Then
                             ' Only an Added result goes on. Any other status skips the tag.
                             If mTagMgrReader5.AddTag(tagAct.SerializedTIDString) = TagManager.TagStatus.New Then
                                 Try
                                     uid = Zenvilix128.TryConvertTagHexToZenvilix128(tagAct.EPCTag.GetHexStringFull)
                                 Catch ex As Exception
-
+                                    uid = Nothing
                                 End Try
                                 'Don't log empty EPCs
                                 If tagAct.EPCTag.GetHexStringFull <> "" Then

@@ -170,6 +170,7 @@ Partial Public Class clsSystemManager
             ' The board is pinged first, waiting up to 5 seconds. If it does not reply,
             ' mG400_IOCtrl stays Nothing and DigitalIOIsOnLine reports False.
             Dim reply As System.Net.NetworkInformation.PingReply = ping.Send(App.Configuration.G400IPAddress.Trim, 5000)
+            ping.Dispose()
 
             If (reply.Status = System.Net.NetworkInformation.IPStatus.Success) Then
                 'New IO Control Class ... G400 Input Card ... 

@@ -129,10 +129,11 @@ Partial Public Class clsSystemManager
 
     Private Sub CheckIfReadersAreConnected(ByVal source As Object, ByVal e As ElapsedEventArgs)
         Try
-            ' This runs on a thread-pool thread every 5 seconds, not on the manager thread. A
-            ' reader whose control was never created is skipped, so only a reader that started
-            ' once and then lost its connection is retried. Each retry tears the reader down
-            ' fully before starting it again.
+            ' This runs on a thread-pool thread 5 seconds after the last pass ended, not on the
+            ' manager thread. A reader whose control was never created is skipped, so only a
+            ' reader that started once and then lost its connection is retried. Each retry tears
+            ' the reader down fully before starting it again.
+            CheckReaderDisconnectedTimer.Stop()
             If (App.Configuration.Reader1_Enabled And Not (App.Configuration.Impinj_Reader_Address1 Is Nothing) And (Not (mRFIDCtrl1 Is Nothing) AndAlso mRFIDCtrl1.IsConnected = False)) Then
                 AppLogger.LogMsg(LogLevel.Verbose, "SystemManager: Attempting To Reconnect To Reader 1")
                 ShutdownRFIDReader1()
@@ -166,6 +167,8 @@ Partial Public Class clsSystemManager
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.FatalError, "SysManager.InitManager: CheckIfReadersAreConnected: {0}", ex)
         End Try
+        ' ShutdownManager clears AutoReset before it stops the timer, so no pass restarts it then.
+        If CheckReaderDisconnectedTimer.AutoReset Then CheckReaderDisconnectedTimer.Start()
     End Sub
 
     ' Shutdown Manager
@@ -209,9 +212,11 @@ Partial Public Class clsSystemManager
 
             AppLogger.LogMsg(LogLevel.Verbose, "SysMgr.ShutdownManager: Shutdown Tag Managers")
 
-            ' Shutdown RFID Control Gracefully
-            If (App.Configuration.Reader1_Enabled) Then
+            ' Shutdown RFID Control Gracefully. A startup timer still armed would report a
+            ' failed connect once the reader is gone; a reconnect keeps it running.
+            If (App.Configuration.Reader1_Enabled And Not (mTagMgrReader1 Is Nothing)) Then
                 ShutdownRFIDReader1()
+                If mReaderStartupTimer1 IsNot Nothing Then mReaderStartupTimer1.Dispose()
                 ' Shutdown Tag Manager.
                 mTagMgrReader1.ShutdownWithWait(500)
                 Thread.Sleep(600) ' Sleep 600ms
@@ -222,8 +227,9 @@ Partial Public Class clsSystemManager
 
             End If
 
-            If (App.Configuration.Reader2_Enabled) Then
+            If (App.Configuration.Reader2_Enabled And Not (mTagMgrReader2 Is Nothing)) Then
                 ShutdownRFIDReader2()
+                If mReaderStartupTimer2 IsNot Nothing Then mReaderStartupTimer2.Dispose()
                 ' Shutdown Tag Manager.
                 mTagMgrReader2.ShutdownWithWait(500)
                 Thread.Sleep(600) ' Sleep 600ms
@@ -235,8 +241,9 @@ Partial Public Class clsSystemManager
             End If
 
 
-            If (App.Configuration.Reader3_Enabled) Then
+            If (App.Configuration.Reader3_Enabled And Not (mTagMgrReader3 Is Nothing)) Then
                 ShutdownRFIDReader3()
+                If mReaderStartupTimer3 IsNot Nothing Then mReaderStartupTimer3.Dispose()
                 ' Shutdown Tag Manager.
                 mTagMgrReader3.ShutdownWithWait(500)
                 Thread.Sleep(600) ' Sleep 600ms
@@ -247,8 +254,9 @@ Partial Public Class clsSystemManager
 
             End If
 
-            If (App.Configuration.Reader4_Enabled) Then
+            If (App.Configuration.Reader4_Enabled And Not (mTagMgrReader4 Is Nothing)) Then
                 ShutdownRFIDReader4()
+                If mReaderStartupTimer4 IsNot Nothing Then mReaderStartupTimer4.Dispose()
                 ' Shutdown Tag Manager.
                 mTagMgrReader4.ShutdownWithWait(500)
                 Thread.Sleep(600) ' Sleep 600ms
@@ -259,8 +267,9 @@ Partial Public Class clsSystemManager
 
             End If
 
-            If (App.Configuration.Reader5_Enabled) Then
+            If (App.Configuration.Reader5_Enabled And Not (mTagMgrReader5 Is Nothing)) Then
                 ShutdownRFIDReader5()
+                If mReaderStartupTimer5 IsNot Nothing Then mReaderStartupTimer5.Dispose()
                 ' Shutdown Tag Manager.
                 mTagMgrReader5.ShutdownWithWait(500)
                 Thread.Sleep(600) ' Sleep 600ms

@@ -283,11 +283,12 @@ Partial Public Class clsSystemManager
 
             End If
 
-            ' The request is cleared after the change is performed. Any request set during the
-            ' exit or entry actions, such as Paused's exit request, is cleared with it.
+            ' The request is cleared before the change is performed. A request set during the
+            ' exit or entry actions, such as Paused's exit request, waits for the next event.
             If mStateChangeReq IsNot Nothing Then
-                PerformStateChange(mStateChangeReq.NewState)
+                Dim Req As StateChangeRequest = mStateChangeReq
                 mStateChangeReq = Nothing
+                PerformStateChange(Req.NewState)
             End If
 
         Catch ex As Exception
@@ -386,8 +387,6 @@ Partial Public Class clsSystemManager
 
             End Select
 
-            'Notify Others of State Change
-            RaiseEvent StateChanged(Me, mPrevState, mCurState)
         Catch ex As Exception
             LogMsg(LogLevel.Error, "SystemManager: Exception in ProcessStateEntry: {0}", ex)
         End Try
@@ -404,8 +403,7 @@ Partial Public Class clsSystemManager
             Select Case mCurState
                 Case SysState.Paused
                     ' ChangeState only sets mStateChangeReq. When this exit runs from
-                    ' ProcessEvent's final step, that request is cleared right after the
-                    ' transition.
+                    ' ProcessEvent's final step, that request is performed after the next event.
                     ChangeState(SysState.Idle)
                 Case SysState.Startup
 

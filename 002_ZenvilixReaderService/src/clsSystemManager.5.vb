@@ -223,12 +223,12 @@ Partial Public Class clsSystemManager
             ' mCoreCtrl throws here and ends the pass with reads still stopped.
             mAntennaList = mCoreCtrl.GetAntennaListByStation(App.Configuration.StationName)
 
-            ' When the server returns Nothing or an empty list, the readers stopped above are not
-            ' restarted. The event at the end is still raised.
+            ' When the server returns Nothing or an empty list, no antenna is set, but the readers
+            ' stopped above are still restarted and the event at the end is raised.
             If ((mAntennaList IsNot Nothing) AndAlso (mAntennaList.Count > 0)) Then
                 For Each AntennaMstr As AntennaMaster In mAntennaList
                     'Loop thru antennas and configure
-                    If (AntennaMstr.PortalName = App.Configuration.Reader1_PortalName) And (App.Configuration.Reader1_Enabled) Then
+                    If (AntennaMstr.PortalName = App.Configuration.Reader1_PortalName) And (App.Configuration.Reader1_Enabled) And (mRFIDCtrl1 IsNot Nothing) Then
 
                         AppLogger.LogMsg(LogLevel.track, "Setting Reader 1 Antenna Config For Portal: " & AntennaMstr.PortalName)
 
@@ -259,7 +259,7 @@ Partial Public Class clsSystemManager
                         ' entries hold this thread for about 1.2 s.
                         Call Thread.Sleep(WAKEUP_INTERVAL_MS)
 
-                    ElseIf (AntennaMstr.PortalName = App.Configuration.Reader2_PortalName) And (App.Configuration.Reader2_Enabled) Then
+                    ElseIf (AntennaMstr.PortalName = App.Configuration.Reader2_PortalName) And (App.Configuration.Reader2_Enabled) And (mRFIDCtrl2 IsNot Nothing) Then
 
                         AppLogger.LogMsg(LogLevel.track, "Setting Reader 2 Antenna Config For Portal: " & AntennaMstr.PortalName)
 
@@ -286,7 +286,7 @@ Partial Public Class clsSystemManager
                         End Select
                         Call Thread.Sleep(WAKEUP_INTERVAL_MS)
 
-                    ElseIf (AntennaMstr.PortalName = App.Configuration.Reader3_PortalName) And (App.Configuration.Reader3_Enabled) Then
+                    ElseIf (AntennaMstr.PortalName = App.Configuration.Reader3_PortalName) And (App.Configuration.Reader3_Enabled) And (mRFIDCtrl3 IsNot Nothing) Then
 
                         AppLogger.LogMsg(LogLevel.track, "Setting Reader 3 Antenna Config For Portal: " & AntennaMstr.PortalName)
 
@@ -312,7 +312,7 @@ Partial Public Class clsSystemManager
                                                        AntennaMstr.PortalName, AntennaMstr.AntennaID, AntennaMstr.Enabled.ToString)
                         End Select
                         Call Thread.Sleep(WAKEUP_INTERVAL_MS)
-                    ElseIf (AntennaMstr.PortalName = App.Configuration.Reader4_PortalName) And (App.Configuration.Reader4_Enabled) Then
+                    ElseIf (AntennaMstr.PortalName = App.Configuration.Reader4_PortalName) And (App.Configuration.Reader4_Enabled) And (mRFIDCtrl4 IsNot Nothing) Then
 
                         AppLogger.LogMsg(LogLevel.track, "Setting Reader 4 Antenna Config For Portal: " & AntennaMstr.PortalName)
 
@@ -338,7 +338,7 @@ Partial Public Class clsSystemManager
                                                        AntennaMstr.PortalName, AntennaMstr.AntennaID, AntennaMstr.Enabled.ToString)
                         End Select
                         Call Thread.Sleep(WAKEUP_INTERVAL_MS)
-                    ElseIf (AntennaMstr.PortalName = App.Configuration.Reader5_PortalName) And (App.Configuration.Reader5_Enabled) Then
+                    ElseIf (AntennaMstr.PortalName = App.Configuration.Reader5_PortalName) And (App.Configuration.Reader5_Enabled) And (mRFIDCtrl5 IsNot Nothing) Then
 
                         AppLogger.LogMsg(LogLevel.track, "Setting Reader 5 Antenna Config For Portal: " & AntennaMstr.PortalName)
 
@@ -367,6 +367,7 @@ Partial Public Class clsSystemManager
 
                     End If 'Reader 1, 2, 3, 4, 5
                 Next
+            End If 'NOT NOTHING
 
                 'Start Reads
                 If (Not (App.Configuration.Reader1_IO_Enabled) = True) And (mRFIDCtrl1 IsNot Nothing) Then
@@ -388,8 +389,6 @@ Partial Public Class clsSystemManager
                 If (Not (App.Configuration.Reader5_IO_Enabled) = True) And (mRFIDCtrl5 IsNot Nothing) Then
                     Me.mRFIDCtrl5.EnableRead(LLRPControl.CtrlEventId.EnableRead)
                 End If
-
-            End If 'NOT NOTHING
 
             ' This is raised on every completed pass, including an empty list. It carries
             ' mCurrAntennaMstr, which this method does not assign.

@@ -240,6 +240,8 @@ Partial Public Class clsSystemManager
             RemoveHandler mRFIDCtrl1.ConnectionStatusChanged, AddressOf mRFIDCtrl1_ConnectionStatusChanged
             RemoveHandler mRFIDCtrl1.StatusChange, AddressOf mRFIDCtrl1_StatusChange
             RemoveHandler mRFIDCtrl1.TagsObserved, AddressOf mRFIDCtrl1_RFIDTagsObserved
+            RemoveHandler mRFIDCtrl1.InputEvent, AddressOf mRFIDCtrl1_InputChanged
+            If mReaderScanTimer1 IsNot Nothing Then mReaderScanTimer1.Dispose()
 
             ' The control gets 500 ms to stop on its own and a further 600 ms of grace before a
             ' forced Shutdown.
@@ -371,7 +373,7 @@ Partial Public Class clsSystemManager
                         ' Duplicates are keyed on the serialized TID, not the EPC. Only a Success
                         ' from AddTag leads to an observation, so a tag another reader added
                         ' between these two calls is skipped here.
-                        If Not mTagMgrReader1.isTagInList(newTag.SerializedTIDString) Then   'check if in active tag list first 
+                        If mCoreCtrl IsNot Nothing AndAlso Not mTagMgrReader1.isTagInList(newTag.SerializedTIDString) Then   'check if in active tag list first 
                             If mTagMgrReader1.AddTag(newTag.SerializedTIDString) = TagManager.TagStatus.New Then  ' check in case two readers read tag simulataneously meaning it would be in the early session array)
                                 ' Create tag structure and check to make sure it is valid and transform it to our tag standard
                                 Try
@@ -379,7 +381,7 @@ Partial Public Class clsSystemManager
                                     ' does not end processing of the rest of the batch.
                                     curZenvilixTagID = Zenvilix128.TryConvertTagHexToZenvilix128(newTag.EPCTag.GetHexStringFull)
                                 Catch ex As Exception
-                                    ' do nothing
+                                    curZenvilixTagID = Nothing
                                 End Try
                                 ' A tag with an empty EPC hex string is still added to the tag
                                 ' manager but never produces an observation.

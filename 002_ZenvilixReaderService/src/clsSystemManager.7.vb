@@ -186,6 +186,8 @@ Partial Public Class clsSystemManager
             RemoveHandler mRFIDCtrl2.ConnectionStatusChanged, AddressOf Me.mRFIDCtrl2_ConnectionStatusChanged
             RemoveHandler mRFIDCtrl2.StatusChange, AddressOf Me.mRFIDCtrl2_StatusChange
             RemoveHandler mRFIDCtrl2.TagsObserved, AddressOf Me.mRFIDCtrl2_RFIDTagsObserved
+            RemoveHandler mRFIDCtrl2.InputEvent, AddressOf Me.mRFIDCtrl2_InputChanged
+            If mReaderScanTimer2 IsNot Nothing Then mReaderScanTimer2.Dispose()
             If mRFIDCtrl2.IsRunning Then
                 mRFIDCtrl2.ShutdownWithWait(500)
                 Thread.Sleep(600)
@@ -327,14 +329,14 @@ Partial Public Class clsSystemManager
                 For Each t As LLRPControl.TagActivity In TagList
 
                     'Only handle tag if it has not been seen in the time period
-                    If Not mTagMgrReader2.isTagInList(t.SerializedTIDString) Then
+                    If mCoreCtrl IsNot Nothing AndAlso Not mTagMgrReader2.isTagInList(t.SerializedTIDString) Then
                         'We add the tag to the list, this should always happen since we just checked if it was in the list
                         If mTagMgrReader2.AddTag(t.SerializedTIDString) = TagManager.TagStatus.New Then
                             'Tag was successfully added, build the observation and send it to the core for logging
                             Try
                                 mTag = Zenvilix128.TryConvertTagHexToZenvilix128(t.EPCTag.GetHexStringFull)
                             Catch ex As Exception
-
+                                mTag = Nothing
                             End Try
 
 
@@ -357,9 +359,8 @@ Partial Public Class clsSystemManager
                                 End If
 
 
-                                ' A failed log is not retried: the TID stays in the list. If
-                                ' mCoreCtrl is Nothing, the exception ends the whole batch in the
-                                ' outer Catch.
+                                ' A failed log is not retried: the TID stays in the list. A tag
+                                ' read before mCoreCtrl exists is not added, so a later read sends it.
                                 If Not mCoreCtrl.LogObservation(nObsv) Then
                                     AppLogger.LogMsg(LogLevel.Internals, "SysMgr.mRFIDCtrl2_RFIDTagsObserved Failed To Log Observation For Tag: {0}", t.EPCTag.GetHexStringFull)
                                 End If

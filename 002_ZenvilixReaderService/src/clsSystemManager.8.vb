@@ -175,6 +175,8 @@ Partial Public Class clsSystemManager
             RemoveHandler mRFIDCtrl3.ConnectionStatusChanged, AddressOf mRFIDCtrl3_ConnectionStatusChanged
             RemoveHandler mRFIDCtrl3.StatusChange, AddressOf mRFIDCtrl3_StatusChange
             RemoveHandler mRFIDCtrl3.TagsObserved, AddressOf mRFIDCtrl3_RFIDTagsObserved
+            RemoveHandler mRFIDCtrl3.InputEvent, AddressOf mRFIDCtrl3_InputChanged
+            If mReaderScanTimer3 IsNot Nothing Then mReaderScanTimer3.Dispose()
             If mRFIDCtrl3.IsRunning Then
                 ' Shutdown waits 500 ms, then sleeps 600 ms so the wait can finish. Only a control
                 ' still running after that is shut down directly.
@@ -305,18 +307,17 @@ Partial Public Class clsSystemManager
                         ' Only a TID not already held by the tag manager and accepted by AddTag
                         ' becomes an observation, so repeat reads of the same tag are dropped. Any
                         ' result other than RequestOK discards the read.
-                        If mTagMgrReader3.isTagInList(_TA.SerializedTIDString) = False Then
+                        If mCoreCtrl IsNot Nothing AndAlso mTagMgrReader3.isTagInList(_TA.SerializedTIDString) = False Then
                             ' check if the tag is in frequent request queue
                             Dim reqResult = mTagMgrReader3.AddTag(_TA.SerializedTIDString)
                             If reqResult = TagManager.TagStatus.New Then
 
                                 ' check if this tag is a BT128 format tag...
                                 Try
-                                    ' Any exception from the conversion is ignored. Bt is reset to
-                                    ' Nothing once per batch, before the loop, not once per tag.
+                                    ' A conversion that throws leaves Bt Nothing for this tag.
                                     bt = Zenvilix128.TryConvertTagHexToZenvilix128(_TA.EPCTag.GetHexStringFull)
                                 Catch ex As Exception
-
+                                    bt = Nothing
                                 End Try
 
                                 ' A tag with an empty EPC hex string is not logged, but its TID

@@ -198,6 +198,8 @@ Partial Public Class clsSystemManager
             RemoveHandler mRFIDCtrl4.ConnectionStatusChanged, AddressOf mRFIDCtrl4_ConnectionStatusChanged
             RemoveHandler mRFIDCtrl4.StatusChange, AddressOf mRFIDCtrl4_StatusChange
             RemoveHandler mRFIDCtrl4.TagsObserved, AddressOf mRFIDCtrl4_RFIDTagsObserved
+            RemoveHandler mRFIDCtrl4.InputEvent, AddressOf mRFIDCtrl4_InputChanged
+            If mReaderScanTimer4 IsNot Nothing Then mReaderScanTimer4.Dispose()
             ' This tries a graceful shutdown first and allows 600 ms for it to finish. Only then
             ' does it force Shutdown.
             If mRFIDCtrl4.IsRunning Then
@@ -340,7 +342,7 @@ Partial Public Class clsSystemManager
                         ' A tag is identified by its serialized TID. Only a Success reply from
                         ' AddTag produces an observation. Any other reply skips the tag without
                         ' logging.
-                        If Not mTagMgrReader4.isTagInList(Tag.SerializedTIDString) Then
+                        If mCoreCtrl IsNot Nothing AndAlso Not mTagMgrReader4.isTagInList(Tag.SerializedTIDString) Then
                             Select Case mTagMgrReader4.AddTag(Tag.SerializedTIDString)
                                 Case TagManager.TagStatus.New
                                     ' A failed conversion is ignored. The observation then falls
@@ -348,7 +350,7 @@ Partial Public Class clsSystemManager
                                     Try
                                         BitHdr = MELLELIO.CabineTrack.TagStructure.Zenvilix128.TryConvertTagHexToZenvilix128(Tag.EPCTag.GetHexStringFull)
                                     Catch ex As Exception
-
+                                        BitHdr = Nothing
                                     End Try
                                     'Send the Active Tag for Processing... 
                                     If Not Tag.EPCTag.GetHexStringFull = "" Then
@@ -364,9 +366,8 @@ Partial Public Class clsSystemManager
                                                0, 0, "")
                                         End If
 
-                                        ' mCoreCtrl must be set before tags arrive. If it is
-                                        ' Nothing, the exception is caught below and the rest of
-                                        ' this batch is skipped. A failed log is noted only at
+                                        ' A tag read before mCoreCtrl exists is not added above,
+                                        ' so a later read reports it. A failed log is noted only at
                                         ' DEBUG, and the tag stays marked as seen, so it is not
                                         ' resent.
                                         If Not mCoreCtrl.LogObservation(Ob) Then

@@ -1,3 +1,5 @@
+Imports System.Net
+Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.ServiceModel
 
@@ -57,6 +59,21 @@ Public Class ServiceStartStopTests
             Next
             F.Reader1.WaitFor("CLOSE_CONNECTION", Mark1)
             F.Reader2.WaitFor("CLOSE_CONNECTION", Mark2)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub OnStartFailsWhenTheHostCannotOpenAndOnStopStillEnds()
+        ' The discovery port (127.0.0.1:3702) is taken, so the host faults while it opens.
+        Dim Busy As New TcpListener(IPAddress.Loopback, 3702)
+        Busy.Start()
+        Try
+            Dim Svc As New SvcMain()
+            Assert.Throws(Of TargetInvocationException)(
+                Sub() GetType(SvcMain).GetMethod("OnStart", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Svc, {New String() {}}))
+            GetType(SvcMain).GetMethod("OnStop", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Svc, Nothing)
+        Finally
+            Busy.Stop()
         End Try
     End Sub
 

@@ -12,10 +12,13 @@ Public Class StationFixture
     Public Const KEY2 As String = "TEST-R2|02-00-00-00-00-12"
 
     Public Manager As clsSystemManager
+    ''' <summary>Each state the manager told its StateChanged listeners it entered.</summary>
+    Public ReadOnly StatesEntered As New List(Of clsSystemManager.SysState)
 
     Public Sub New()
         Try
             Manager = New clsSystemManager()
+            AddHandler Manager.StateChanged, Sub(M, OldState, NewState) StatesEntered.Add(NewState)
             Manager.Start()
             Core.WaitFor($"AuthenticateStation '{KEY2}': refused", Timeout_ms:=40000)
         Catch
@@ -52,6 +55,12 @@ Public Class StationTests
         Assert.Equal(2, Tried.Count)
         Assert.Contains($"'{StationFixture.KEY1}': refused", Tried(0))
         Assert.Contains($"'{StationFixture.KEY2}': refused", Tried(1))
+    End Sub
+
+    <Fact>
+    Public Sub TheManagerEntersStartupAndTellsItsListenersOnce()
+        ' Signed out, the manager stays in Startup.
+        Assert.Equal(clsSystemManager.SysState.Startup, Assert.Single(F.StatesEntered))
     End Sub
 
     <Fact>
@@ -137,6 +146,43 @@ Public Class StationTests
         Finally
             RemoveHandler F.Manager.SysMgr_RFID2_ConnectionStatusChanged, OnConnection
             RemoveHandler F.Manager.SysMgr_RFID2_StatusChange, OnStatus
+        End Try
+    End Sub
+
+End Class
+
+''' <summary>A manager started while reader 1, whose key the Core client starts with, is still away.</summary>
+Public Class TagsBeforeTheCoreClientTests
+
+    <Fact>
+    Public Sub ATagReadBeforeTheCoreClientExistsIsNotFiledAndIsSentOnALaterRead()
+        Dim Core = StandIn.Core(), G400 = StandIn.G400(), Reader2 = StandIn.Reader("127.0.0.12", "TEST-R2", "02-00-00-00-00-12")
+        Dim Reader1 As StandIn = Nothing
+        Dim Manager As New clsSystemManager()
+        Try
+            Manager.Start()
+            Reader2.WaitFor("ENABLE_EVENTS_AND_REPORTS")
+            Reader2.Type("gpi 1 high")
+            Reader2.WaitFor("ENABLE_ROSPEC")
+            Reader2.Type("300833B2DDD9014000000021 1 -50 E2000021")
+            Reader2.WaitFor("RO_ACCESS_REPORT")
+            Thread.Sleep(500)
+            Dim TagMgr = DirectCast(GetType(clsSystemManager).GetField("mTagMgrReader2", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), TagManager)
+            Assert.False(TagMgr.isTagInList("E2000021"))
+            Reader2.WaitFor("DISABLE_ROSPEC")
+
+            Reader1 = StandIn.Reader("127.0.0.11", "TEST-R1", "02-00-00-00-00-11")
+            Core.WaitFor($"AuthenticateStation '{StationFixture.KEY1}'")
+            Dim Mark = Reader2.Mark
+            Reader2.Type("gpi 1 high")
+            Reader2.WaitFor("ENABLE_ROSPEC", Mark)
+            Reader2.Type("300833B2DDD9014000000021 1 -50 E2000021")
+            Core.WaitFor("TID E2000021")
+        Finally
+            Manager.ShutdownWithWait(15000)
+            For Each S In {Reader1, Reader2, G400, Core}
+                If S IsNot Nothing Then S.Dispose()
+            Next
         End Try
     End Sub
 

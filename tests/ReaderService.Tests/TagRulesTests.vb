@@ -24,6 +24,19 @@ Public Class TagRulesTests
     End Sub
 
     <Fact>
+    Public Sub ABadTagLeavesTheProductionCountOnceAndTheCountNeverGoesBelowZero()
+        Dim Mgr As New TagManager(0, 60000, 20000, 10000)
+        Mgr.AddTag("E2000001")
+        Mgr.AddTag("E2000002")
+        Mgr.MarkTagBad("E2000001")
+        Mgr.MarkTagBad("E2000001")
+        Assert.Equal(1UI, Mgr.ProductionCount)
+        Mgr.ResetProductionCounter()
+        Mgr.MarkTagBad("E2000002")
+        Assert.Equal(0UI, Mgr.ProductionCount)
+    End Sub
+
+    <Fact>
     Public Sub TagActivityFilesATagUnderItsTIDWordsAsHexOrNothingWithoutATID()
         Dim Epc As New EPCMemory(8US << 11, New UShort() {&H5A07, &HF, &H4240, 0, 0, 0, 0, 0})
         Dim WithTid As New LLRPControl.TagActivity(Epc, 1, -50, New ArrayList From {&HE280US, &HABUS})
