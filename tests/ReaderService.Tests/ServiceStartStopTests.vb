@@ -43,7 +43,7 @@ Public Class ServiceStartStopTests
         Dim Host = Function() DirectCast(GetType(SvcMain).GetField("mReaderSvcHost", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Svc), ServiceHost)
         Dim Mark1 = F.Reader1.Mark, Mark2 = F.Reader2.Mark
 
-        GetType(SvcMain).GetMethod("OnStart", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Svc, {New String() {}})
+        Run(Svc, "OnStart", {New String() {}})
         Try
             Assert.Equal(CommunicationState.Opened, Host().State)
             F.G400.WaitFor("output 2 (red) -> On")
@@ -52,7 +52,7 @@ Public Class ServiceStartStopTests
             F.Core.WaitFor("AuthenticateStation")
         Finally
             Dim LightsMark = F.G400.Mark
-            GetType(SvcMain).GetMethod("OnStop", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Svc, Nothing)
+            Run(Svc, "OnStop", Nothing)
             Assert.Equal(CommunicationState.Closed, Host().State)
             For Each Light In {"green", "amber", "red"}
                 F.G400.WaitFor($"({Light}) -> Off", LightsMark)
@@ -60,6 +60,11 @@ Public Class ServiceStartStopTests
             F.Reader1.WaitFor("CLOSE_CONNECTION", Mark1)
             F.Reader2.WaitFor("CLOSE_CONNECTION", Mark2)
         End Try
+    End Sub
+
+    ''' <summary>Runs the service's Protected OnStart or OnStop, as the service host does.</summary>
+    Private Shared Sub Run(Svc As SvcMain, Name As String, Args As Object())
+        GetType(SvcMain).GetMethod(Name, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Svc, Args)
     End Sub
 
     <Fact>
@@ -70,8 +75,8 @@ Public Class ServiceStartStopTests
         Try
             Dim Svc As New SvcMain()
             Assert.Throws(Of TargetInvocationException)(
-                Sub() GetType(SvcMain).GetMethod("OnStart", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Svc, {New String() {}}))
-            GetType(SvcMain).GetMethod("OnStop", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Svc, Nothing)
+                Sub() Run(Svc, "OnStart", {New String() {}}))
+            Run(Svc, "OnStop", Nothing)
         Finally
             Busy.Stop()
         End Try
