@@ -43,7 +43,7 @@ Public Class LLRPControl
     Protected Const ROSPEC_ID As UInt32 = 14220
 
     ' Inital time in mSec for the QuickRead mode scan rate
-    Protected Const DEFAULT_QucikScanInterval As Integer = 4000
+    Protected Const DEFAULT_QuickScanInterval As Integer = 4000
     Protected Const DEFAULT_MusterScanInterval As Integer = 15000
     Protected Const DEFAULT_IdleInterval As Integer = 6000
     Protected Const MIN_WAKEUP_INTERVAL_MS As Integer = 250
@@ -54,7 +54,7 @@ Public Class LLRPControl
     ''' </summary>
     Protected mWakeupInterval As Integer = DEFAULT_WAKEUP_INTERVAL_MS
     ' Inital time in mSec for the QuickRead mode scan rate
-    Protected mQuickScan_Interval_MS As Integer = DEFAULT_QucikScanInterval
+    Protected mQuickScan_Interval_MS As Integer = DEFAULT_QuickScanInterval
     ' Inital idle time in mSec
     Protected mIdle_Interval_MS As Integer = DEFAULT_IdleInterval
     ' Counter for the number of tags seen in QuickRead mode
@@ -122,11 +122,6 @@ Public Class LLRPControl
     ' LLRP version of the current connection.
     Protected mCurVer As UInt16 = 0
     Protected mSupVer As UInt16 = 0
-    ''' <summary>
-    ''' Evaluated once when the object is created, without zero padding: 9:05:03.007 gives
-    ''' "9:5:3.7".
-    ''' </summary>
-    Dim thetime As String = Now.Hour.ToString + ":" + Now.Minute.ToString + ":" + Now.Second.ToString + "." + Now.Millisecond.ToString
     Public Sub New(IPAddress As String)
         mIPAddress = IPAddress
         mCommandQueue = New BlockingQueue(Of CtrlEvent)(100)
@@ -177,7 +172,7 @@ Public Class LLRPControl
         End Get
     End Property
 
-    Public ReadOnly Property ModeName As String
+    Public ReadOnly Property ModelName As String
         Get
             Select Case mModelNameCode
                 Case 0
@@ -298,20 +293,19 @@ Public Class LLRPControl
     ''' OverflowException. The ID is not checked against IsValidAntennaId.
     ''' </summary>
     Public Sub SetAntennaConfiguration(AntennaId As Integer, Enabled As Boolean, TxPower_dBm As Double, RxSensitivity_dBm As Integer)
-        Dim AntId As Integer = AntennaId
         If mAntennaConfig.Contains(AntennaId) Then
             ' Change case:
             Dim AStat As AntennaControl = DirectCast(mAntennaConfig(AntennaId), AntennaControl)
-            AStat.AntId = CUShort(AntId)
-            AStat.RFIDAntenna = CUShort(AntId)
+            AStat.AntId = CUShort(AntennaId)
+            AStat.RFIDAntenna = CUShort(AntennaId)
             AStat.Enabled = Enabled
             AStat.TxPower_dBm = TxPower_dBm
             AStat.RxSensitivity_dBm = RxSensitivity_dBm
         Else
             ' New Antenna:
             Dim AStat As New AntennaControl()
-            AStat.AntId = CUShort(AntId)
-            AStat.RFIDAntenna = CUShort(AntId)
+            AStat.AntId = CUShort(AntennaId)
+            AStat.RFIDAntenna = CUShort(AntennaId)
             AStat.Enabled = Enabled
             AStat.Active = False
             AStat.TxPower_dBm = TxPower_dBm
@@ -326,11 +320,7 @@ Public Class LLRPControl
     ''' </summary>
     Public Function GetAntennaTxPower(AntennaId As Integer) As Double
         If mAntennaConfig.Contains(AntennaId) Then
-            If mAntennaConfig.Contains(AntennaId) Then
-                Return DirectCast(mAntennaConfig(AntennaId), AntennaControl).TxPower_dBm
-            Else
-                Return 0
-            End If
+            Return DirectCast(mAntennaConfig(AntennaId), AntennaControl).TxPower_dBm
         Else
             Return 0
         End If
@@ -338,11 +328,7 @@ Public Class LLRPControl
 
     Public Function GetAntennaRxSensitivity(AntennaId As Integer) As Integer
         If mAntennaConfig.Contains(AntennaId) Then
-            If mAntennaConfig.Contains(AntennaId) Then
-                Return DirectCast(mAntennaConfig(AntennaId), AntennaControl).RxSensitivity_dBm
-            Else
-                Return 0
-            End If
+            Return DirectCast(mAntennaConfig(AntennaId), AntennaControl).RxSensitivity_dBm
         Else
             Return 0
         End If
@@ -989,26 +975,25 @@ Public Class LLRPControl
         AntennaConfig.RFTransmitter.Add(New RFTransmitter(1, 0, tx_PowerIndex))
 
         Dim FastC1G2IC As New C1G2InventoryCommand(False)
-        ' 1002 is the numeric value of RFIDModeIdentifier.AutoSet_Statid.
-        FastC1G2IC.SubParameters.Add(New C1G2RFControl(1002, 0))
+        FastC1G2IC.SubParameters.Add(New C1G2RFControl(CUShort(RFIDMode.RFIDModeIdentifier.AutoSet_Statid), 0))
         FastC1G2IC.SubParameters.Add(New C1G2SingulationControl(1, 10, 0))
         FastC1G2IC.SubParameters.Add(New ImpinjInventorySearchMode(ImpinjInventorySearchType.DualTarget))
         AntennaConfig.AirProtocolInventoryCommandSettings.Add(FastC1G2IC)
 
         'Not sure if we need to do this, the extensions do something similar
-        Dim GPIO1 As New GPIPortCurrentState(1, True, GPIPortState.Low)
-        Dim GPIO2 As New GPIPortCurrentState(2, True, GPIPortState.Low)
+        Dim GPI1 As New GPIPortCurrentState(1, True, GPIPortState.Low)
+        Dim GPI2 As New GPIPortCurrentState(2, True, GPIPortState.Low)
         ' GPO 1 follows the LLRP connection status and GPO 2 the reader's inventory status.
-        Dim GPIO3 As New ImpinjAdvancedGPOConfiguration(1, ImpinjGPOMode.LLRPConnectionStatus)
-        Dim GPIO4 As New ImpinjAdvancedGPOConfiguration(2, ImpinjGPOMode.ReaderInventoryStatus)
+        Dim GPO1 As New ImpinjAdvancedGPOConfiguration(1, ImpinjGPOMode.LLRPConnectionStatus)
+        Dim GPO2 As New ImpinjAdvancedGPOConfiguration(2, ImpinjGPOMode.ReaderInventoryStatus)
 
         Dim Cmd As New SET_READER_CONFIG(0, False)
         Cmd.SubParameters.Add(re)
         Cmd.SubParameters.Add(AntennaConfig)
-        Cmd.SubParameters.Add(GPIO1)
-        Cmd.SubParameters.Add(GPIO2)
-        Cmd.SubParameters.Add(GPIO3)
-        Cmd.SubParameters.Add(GPIO4)
+        Cmd.SubParameters.Add(GPI1)
+        Cmd.SubParameters.Add(GPI2)
+        Cmd.SubParameters.Add(GPO1)
+        Cmd.SubParameters.Add(GPO2)
 
         Dim Response As RenleTro.RFID.EPCglobal.LLRP.Message = Nothing
         Dim ErrMsg As ERROR_MESSAGE = Nothing
@@ -1122,33 +1107,32 @@ Public Class LLRPControl
     Protected Sub mLLRPComm_OnReaderEventNotification(sender As LLRPComm, ReaderEventNtfData As ReaderEventNotificationData)
         For Each Rec As Parameter In ReaderEventNtfData.SubParameters
             Dim msg As String = Nothing
-            Dim ty As UInt16 = Rec.Type
-            Select Case ty
+            Select Case Rec.Type
                 Case ParameterType.ROSpecEvent
-                    Dim ROSpecEvType As ROSpecEvent = DirectCast(Rec, ROSpecEvent)
-                    msg = String.Format("RO Spec Event: #{0}: {1} ({2})", ROSpecEvType.ROSpecID, ROSpecEvType.EventType, ROSpecEvType.PreemptingROSpecID)
-                    If ROSpecEvType.ROSpecID = mROSpec.ROSpecID Then
-                        If ROSpecEvType.EventType = ROSpecEventType.End_Of_ROSpec Then
+                    Dim ROSpecEvt As ROSpecEvent = DirectCast(Rec, ROSpecEvent)
+                    msg = String.Format("RO Spec Event: #{0}: {1} ({2})", ROSpecEvt.ROSpecID, ROSpecEvt.EventType, ROSpecEvt.PreemptingROSpecID)
+                    If ROSpecEvt.ROSpecID = mROSpec.ROSpecID Then
+                        If ROSpecEvt.EventType = ROSpecEventType.End_Of_ROSpec Then
 
                         End If
                     End If
 
                 Case ParameterType.AntennaEvent
-                    Dim rec_If As AntennaEvent = DirectCast(Rec, AntennaEvent)
-                    msg = String.Format("Antenna Event: #{0}: {1}", rec_If.AntennaID, rec_If.EventType)
+                    Dim AntEvt As AntennaEvent = DirectCast(Rec, AntennaEvent)
+                    msg = String.Format("Antenna Event: #{0}: {1}", AntEvt.AntennaID, AntEvt.EventType)
 
                 Case ParameterType.ConnectionAttemptEvent
-                    Dim rec_If As ConnectionAttemptEvent = DirectCast(Rec, ConnectionAttemptEvent)
-                    msg = String.Format("ConnectionAttemptEvent: {0}", rec_If.Status)
+                    Dim ConnAttemptEvt As ConnectionAttemptEvent = DirectCast(Rec, ConnectionAttemptEvent)
+                    msg = String.Format("ConnectionAttemptEvent: {0}", ConnAttemptEvt.Status)
 
                 Case ParameterType.ConnectionCloseEvent
-                    Dim rec_If As ConnectionCloseEvent = DirectCast(Rec, ConnectionCloseEvent)
-                    msg = String.Format("ConnectionCloseEvent")
+                    Dim ConnCloseEvt As ConnectionCloseEvent = DirectCast(Rec, ConnectionCloseEvent)
+                    msg = "ConnectionCloseEvent"
 
                 Case ParameterType.GPI_Event
-                    Dim rec_If As GPIEvent = DirectCast(Rec, GPIEvent)
-                    RaiseEvent InputEvent(rec_If.GPIPortNumber, rec_If.GPIEvent)
-                    msg = String.Format("GPI Event: Port#: {0}; Value: {1}", rec_If.GPIPortNumber, rec_If.GPIEvent)
+                    Dim GpiEvt As GPIEvent = DirectCast(Rec, GPIEvent)
+                    RaiseEvent InputEvent(GpiEvt.GPIPortNumber, GpiEvt.GPIEvent)
+                    msg = String.Format("GPI Event: Port#: {0}; Value: {1}", GpiEvt.GPIPortNumber, GpiEvt.GPIEvent)
 
                 Case ParameterType.AISpecEvent
                     ' Do nothing
@@ -1187,13 +1171,13 @@ Public Class LLRPControl
     ''' caller adds and enables it.
     ''' </summary>
     Protected Function BuildROSpec(Config As RFIDMode) As ROSpec
-        Dim ros As New ROBoundarySpec
+        Dim Boundary As New ROBoundarySpec
 
         ' Start and Stop Trigger parameters for entire ROSpec
-        ros.ROSpecStartTrigger = New ROSpecStartTrigger(ROSpecStartTriggerType.Immediate)
+        Boundary.ROSpecStartTrigger = New ROSpecStartTrigger(ROSpecStartTriggerType.Immediate)
         ' Immediate start with no stop trigger: once enabled, the ROSpec runs until it is disabled
         ' or deleted.
-        ros.ROSpecStopTrigger = New ROSpecStopTrigger(ROSpecStopTriggerType.None, 0)
+        Boundary.ROSpecStopTrigger = New ROSpecStopTrigger(ROSpecStopTriggerType.None, 0)
 
         ' temporary
         Dim ais As New AISpecStopTrigger(AISpecStopTriggerType.None, 0)
@@ -1228,11 +1212,11 @@ Public Class LLRPControl
 
         ' build a new group of antenna ids from the enabled antenna list.
 
-        For Each antder As DictionaryEntry In mAntennaConfig
+        For Each Entry As DictionaryEntry In mAntennaConfig
             ' Every value in mAntennaConfig must be an AntennaControl; any other type throws
             ' InvalidCastException here. Only enabled antennas join the AISpec, and all of them
             ' share the one FastC1G2IC.
-            Dim ac As AntennaControl = DirectCast(antder.Value, AntennaControl)
+            Dim ac As AntennaControl = DirectCast(Entry.Value, AntennaControl)
             If ac.Enabled = True Then
                 AISp.AntennaIDs.Add(ac.AntId)
                 Inventory_Param_Spec.SubParameters.Add(BuildAntennaConfiguration(ac.AntId, ac.TxPower_dBm, ac.RxSensitivity_dBm, FastC1G2IC))
@@ -1271,12 +1255,12 @@ Public Class LLRPControl
         rors.SubParameters.Add(tirc)
 
         ' Created Disabled. Nothing is read until EnableROSpec is sent for ROSPEC_ID.
-        Dim ros_x As New ROSpec(ROSPEC_ID, 0, ROSpecState.Disabled)
-        ros_x.SubParameters.Add(ros)
-        ros_x.SubParameters.Add(AISp)
-        ros_x.SubParameters.Add(rors)
+        Dim Spec As New ROSpec(ROSPEC_ID, 0, ROSpecState.Disabled)
+        Spec.SubParameters.Add(Boundary)
+        Spec.SubParameters.Add(AISp)
+        Spec.SubParameters.Add(rors)
 
-        Return ros_x
+        Return Spec
     End Function
 
     Protected Sub HandleTagReport(TRDList As List(Of TagReportData))
@@ -1293,7 +1277,7 @@ Public Class LLRPControl
             Dim TagPeakRSSI As SByte = 0
             Dim CustomParamSubtype As UInt32
 
-            Dim TagEncodingList As ArrayList = New ArrayList
+            Dim TagActivityList As ArrayList = New ArrayList
 
             For Each Trd As TagReportData In TRDList
 
@@ -1333,7 +1317,7 @@ Public Class LLRPControl
                         Case ParameterType.AccessSpecID
                             Dim DataPrm As AccessSpecID = TryCast(rc, AccessSpecID)
                             If DataPrm IsNot Nothing Then
-                                Dim ROSpecID As UInt32 = DataPrm.AccessSpecID
+                                Dim SpecId As UInt32 = DataPrm.AccessSpecID
                             End If
                     End Select
                 Next
@@ -1357,21 +1341,20 @@ Public Class LLRPControl
                             ' worst case
                             If Not mInventorySeenList.Contains(aTag.SerializedTIDString) Then
                                 mInventorySeenList.Add(aTag.SerializedTIDString)
-                                TagEncodingList.Add(aTag)
+                                TagActivityList.Add(aTag)
                             End If
 
                         Else
                             ' No filtering, report every tag.
-                            TagEncodingList.Add(aTag)
+                            TagActivityList.Add(aTag)
                         End If
                 End Select
             Next
 
             ' TagsObserved is raised on the worker thread, at most once per report list. It fires
             ' only when at least one tag passed the filter.
-            If mCurState = CtrlState.Running AndAlso (TagEncodingList.Count > 0) Then
-                Dim ReportTime As String = Now.Hour.ToString + ":" + Now.Minute.ToString + ":" + Now.Second.ToString + "." + Now.Millisecond.ToString
-                HandleProductTags(TagEncodingList)
+            If mCurState = CtrlState.Running AndAlso (TagActivityList.Count > 0) Then
+                HandleProductTags(TagActivityList)
             End If
             TRDList.Clear()
 
@@ -1735,7 +1718,6 @@ Public Class LLRPControl
                 End If
 
             Catch ex As Exception
-                Dim Msg As String = ex.Message
                 Result = Nothing
             End Try
             Return Result
@@ -1771,7 +1753,7 @@ Public Class LLRPControl
         End Sub
 
         Public Sub New(Tag As EPCEncoding, Ant As Integer, RSSI As SByte)
-            Me.New(DirectCast(Tag, EPCMemory), Ant, RSSI, Nothing, Nothing)
+            Me.New(Tag, Ant, RSSI, Nothing, Nothing)
         End Sub
 
         Public Sub New(Tag As EPCMemory, Ant As Integer, RSSI As SByte, SerializedTID As ArrayList)
