@@ -39,8 +39,8 @@ Public Class G400_IO : Inherits IOControl
     Public Sub PalletFailed()
         ' Same change as SetSLRed(True). Nothing here turns red off again; only SetSLRed(False)
         ' does.
-        Dim PalletFailed As New OutputChange(2, True)
-        Me.SendPacket("MSG", 1, PalletFailed.XmlSerialize)
+        Dim PalletFailedChange As New OutputChange(2, True)
+        Me.SendPacket("MSG", 1, PalletFailedChange.XmlSerialize)
     End Sub
 
     Public Sub ToggleProductDetect()

@@ -1,9 +1,6 @@
 Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Linq
-Imports System.Reflection
-Imports System.Runtime.CompilerServices
-Imports Microsoft.VisualBasic.CompilerServices
 
 Module Globals
 

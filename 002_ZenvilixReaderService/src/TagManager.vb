@@ -20,7 +20,7 @@ Public Class TagManager
     ''' <summary>
     ''' Default purge-pass period, in milliseconds, used by the parameterless constructor.
     ''' </summary>
-    Private Const mWakeupInterval As Integer = 5000
+    Private Const THM_WAKEUP_INTERVAL As Integer = 5000
 
 
     ''' <summary>
@@ -50,7 +50,7 @@ Public Class TagManager
         mTagList = New Hashtable(MAX_TAGS_IN_PROCESS)
         Me.Remove_TimeOut = THM_REMOVE_TIMEOUT
         Me.Dup_Report_Time = THM_DUP_REPORT_TIME
-        WakeupInterval = mWakeupInterval
+        WakeupInterval = THM_WAKEUP_INTERVAL
     End Sub
     Public Sub New(ByVal ProductionCount As UInteger, ByVal RemoveTO As Integer, ByVal DupRptTime As Integer, ByVal Wakeup As Integer)
         mProductionCounter = ProductionCount
@@ -78,12 +78,11 @@ Public Class TagManager
         Dim bDone As Boolean = False
         Dim result As Integer = -1
 
-        Dim NowDuration As DateTime
+        Dim CurrentTime As DateTime
         Dim KeysToPurge As New ArrayList    ' used for ThreadMain
 
         Dim TagListEnumerator As IDictionaryEnumerator
         Dim TagListEntry As DictionaryEntry
-        Dim TempDictionaryEntry As DictionaryEntry
         Dim TempTagData As TagData
 
         While Not (bDone)
@@ -102,7 +101,7 @@ Public Class TagManager
                     Case WaitHandle.WaitTimeout
 
                         '1 Find out which Tags have timed out
-                        NowDuration = DateTime.Now
+                        CurrentTime = DateTime.Now
                         ' Keys are collected first and removed after enumeration ends, because
                         ' changing a Hashtable invalidates a live enumerator.
                         KeysToPurge.Clear()
@@ -113,9 +112,7 @@ Public Class TagManager
                             TagListEnumerator = mTagList.GetEnumerator()
                             Do While TagListEnumerator.MoveNext()
 
-                                TempDictionaryEntry = TagListEnumerator.Current
-
-                                TagListEntry = CType(TempDictionaryEntry, DictionaryEntry)
+                                TagListEntry = CType(TagListEnumerator.Current, DictionaryEntry)
 
                                 TempTagData = CType(TagListEntry.Value, TagData)
 
@@ -127,7 +124,7 @@ Public Class TagManager
                                     ' For example, Timestamp 10:00:00 with 20000 ms becomes due at
                                     ' 10:00:20. With a 5000 ms wakeup, it is removed by about
                                     ' 10:00:25.
-                                    If NowDuration.CompareTo(TempTagData.Timestamp.AddMilliseconds(Remove_TimeOut)) >= 0 Then
+                                    If CurrentTime.CompareTo(TempTagData.Timestamp.AddMilliseconds(Remove_TimeOut)) >= 0 Then
 
                                         KeysToPurge.Add(TagListEntry.Key)
 
