@@ -13,7 +13,6 @@ Public Class DBManagerLocal
         ByRef ErrorMsg As String) As Boolean
 
         Dim bRetVal As Boolean = False
-        Dim NothingDate As Date = New Date(1901, 1, 1)
 
         ' The Using block closes and disposes the connection on every path, including exceptions.
         ' With ADO.NET pooling, this returns the connection to the pool.
@@ -150,7 +149,6 @@ Public Class DBManagerLocal
     Public Shared _
         Function _AntennaMaster_DeleteAll(ByRef ErrorMsg As String) As Boolean
         Dim bRetVal As Boolean
-        Dim NothingDate As Date = New Date(1901, 1, 1)
 
         Using SqlConn As New SqlClient.SqlConnection(Globals.GetCabineTrackLocalSqlConnectionString)
 
@@ -199,7 +197,6 @@ Public Class DBManagerLocal
         Dim CurrRecCnt As Integer = -1
         Dim TotRecCnt As Integer = -1
 
-        Dim NothingDate As Date = New Date(1901, 1, 1)
 
         Using SqlConn As New SqlClient.SqlConnection(Globals.GetCabineTrackLocalSqlConnectionString)
 

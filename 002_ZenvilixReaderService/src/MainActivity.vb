@@ -82,16 +82,16 @@ Public Class MainActivity
 
     End Sub
 
-    Private Sub sysmgr_CoreAuthenticationChanged(sender As Object, CoreIsConnected As Boolean)
+    Private Sub sysmgr_CoreAuthenticationChanged(sender As Object, CoreIsAuthenticated As Boolean)
         ' This handler and the connection handler below set the same flag, so whichever event came
         ' last decides it. A lost connection also clears authentication.
-        Core_IsAuthenticated = CoreIsConnected
+        Core_IsAuthenticated = CoreIsAuthenticated
     End Sub
     Private Sub sysmgr_CoreConnectionStatusChanged(IsConnected As Boolean)
         Core_IsAuthenticated = IsConnected
     End Sub
-    Private Sub sysmgr_mG400_IOCtrlConnectionStatusChanged(sender As Object, IO_CtrlConnectionStatusChanged As Boolean)
-        IO_Ctrl_IsConnected = IO_CtrlConnectionStatusChanged
+    Private Sub sysmgr_mG400_IOCtrlConnectionStatusChanged(sender As Object, IsConnected As Boolean)
+        IO_Ctrl_IsConnected = IsConnected
     End Sub
     Private Sub mSysMgr_TagsObserved(sender As Object, LP As MELLELIO.CabineTrack.TagStructure.Zenvilix128)
     End Sub
