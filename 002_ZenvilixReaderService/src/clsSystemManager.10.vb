@@ -30,49 +30,49 @@ Partial Public Class clsSystemManager
                     ' back to HybridMode here, Single_Target for search mode and Session1 for
                     ' session.
                     Case "MaxThroughput"
-                        CType(rfid_config, LLRPControl.RFIDMode).ReaderMode = LLRPControl.RFIDMode.RFIDModeIdentifier.MaxThroughput
+                        .ReaderMode = LLRPControl.RFIDMode.RFIDModeIdentifier.MaxThroughput
                     Case "HybridMode"
-                        CType(rfid_config, LLRPControl.RFIDMode).ReaderMode = LLRPControl.RFIDMode.RFIDModeIdentifier.HybridMode
+                        .ReaderMode = LLRPControl.RFIDMode.RFIDModeIdentifier.HybridMode
                     Case "DenseReader_M4"
-                        CType(rfid_config, LLRPControl.RFIDMode).ReaderMode = LLRPControl.RFIDMode.RFIDModeIdentifier.DenseReader_M4
+                        .ReaderMode = LLRPControl.RFIDMode.RFIDModeIdentifier.DenseReader_M4
                     Case "DenseReader_M8"
-                        CType(rfid_config, LLRPControl.RFIDMode).ReaderMode = LLRPControl.RFIDMode.RFIDModeIdentifier.DenseReader_M8
+                        .ReaderMode = LLRPControl.RFIDMode.RFIDModeIdentifier.DenseReader_M8
                     Case "MaxMiller"
-                        CType(rfid_config, LLRPControl.RFIDMode).ReaderMode = LLRPControl.RFIDMode.RFIDModeIdentifier.MaxMiller
+                        .ReaderMode = LLRPControl.RFIDMode.RFIDModeIdentifier.MaxMiller
                     Case "AutoSet_Statid"
-                        CType(rfid_config, LLRPControl.RFIDMode).ReaderMode = LLRPControl.RFIDMode.RFIDModeIdentifier.AutoSet_Statid
+                        .ReaderMode = LLRPControl.RFIDMode.RFIDModeIdentifier.AutoSet_Statid
                     Case "AutoSet_Static_Fast"
-                        CType(rfid_config, LLRPControl.RFIDMode).ReaderMode = LLRPControl.RFIDMode.RFIDModeIdentifier.AutoSet_Static_Fast
+                        .ReaderMode = LLRPControl.RFIDMode.RFIDModeIdentifier.AutoSet_Static_Fast
                     Case "AutoSet_Static_DRM"
-                        CType(rfid_config, LLRPControl.RFIDMode).ReaderMode = LLRPControl.RFIDMode.RFIDModeIdentifier.AutoSet_Static_DRM
+                        .ReaderMode = LLRPControl.RFIDMode.RFIDModeIdentifier.AutoSet_Static_DRM
                     Case Else
-                        CType(rfid_config, LLRPControl.RFIDMode).ReaderMode = LLRPControl.RFIDMode.RFIDModeIdentifier.HybridMode
+                        .ReaderMode = LLRPControl.RFIDMode.RFIDModeIdentifier.HybridMode
                 End Select
                 ' Set RFID Search Mode From Config
                 Select Case App.Configuration.Reader5_RFID_SearchMode
                     Case "Reader_Selected"
-                        CType(rfid_config, LLRPControl.RFIDMode).SearchMode = LLRPControl.RFIDMode.RFIDSearchMode.Reader_Selected
+                        .SearchMode = LLRPControl.RFIDMode.RFIDSearchMode.Reader_Selected
                     Case "Single_Target"
-                        CType(rfid_config, LLRPControl.RFIDMode).SearchMode = LLRPControl.RFIDMode.RFIDSearchMode.Single_Target
+                        .SearchMode = LLRPControl.RFIDMode.RFIDSearchMode.Single_Target
                     Case "Dual_Target"
-                        CType(rfid_config, LLRPControl.RFIDMode).SearchMode = LLRPControl.RFIDMode.RFIDSearchMode.Dual_Target
+                        .SearchMode = LLRPControl.RFIDMode.RFIDSearchMode.Dual_Target
                     Case "Single_Target_With_Suppression"
-                        CType(rfid_config, LLRPControl.RFIDMode).SearchMode = LLRPControl.RFIDMode.RFIDSearchMode.Single_Target_With_Suppression
+                        .SearchMode = LLRPControl.RFIDMode.RFIDSearchMode.Single_Target_With_Suppression
                     Case Else
-                        CType(rfid_config, LLRPControl.RFIDMode).SearchMode = LLRPControl.RFIDMode.RFIDSearchMode.Single_Target
+                        .SearchMode = LLRPControl.RFIDMode.RFIDSearchMode.Single_Target
                 End Select
                 ' Set RFID Session From Config
                 Select Case App.Configuration.Reader5_RFID_Session
                     Case "Session0"
-                        CType(rfid_config, LLRPControl.RFIDMode).Session = LLRPControl.RFIDMode.RFIDSession.Session0
+                        .Session = LLRPControl.RFIDMode.RFIDSession.Session0
                     Case "Session1"
-                        CType(rfid_config, LLRPControl.RFIDMode).Session = LLRPControl.RFIDMode.RFIDSession.Session1
+                        .Session = LLRPControl.RFIDMode.RFIDSession.Session1
                     Case "Session2"
-                        CType(rfid_config, LLRPControl.RFIDMode).Session = LLRPControl.RFIDMode.RFIDSession.Session2
+                        .Session = LLRPControl.RFIDMode.RFIDSession.Session2
                     Case "Session3"
-                        CType(rfid_config, LLRPControl.RFIDMode).Session = LLRPControl.RFIDMode.RFIDSession.Session3
+                        .Session = LLRPControl.RFIDMode.RFIDSession.Session3
                     Case Else
-                        CType(rfid_config, LLRPControl.RFIDMode).Session = LLRPControl.RFIDMode.RFIDSession.Session1
+                        .Session = LLRPControl.RFIDMode.RFIDSession.Session1
                 End Select
             End With
 
@@ -248,13 +248,13 @@ Partial Public Class clsSystemManager
                 If mCoreAuthenticated Then
                     SetReader5_AntennaConfiguration()
                 End If
-                Handle_mRFIDCtrl5ReaderConnectionStatusChangedWasConnected = True
+                mRFIDCtrl5_wasConnected = True
             Else
-                If Handle_mRFIDCtrl5ReaderConnectionStatusChangedWasConnected Then
-                    Handle_mRFIDCtrl5ReaderConnectionStatusChangedWasConnected = False
+                If mRFIDCtrl5_wasConnected Then
+                    mRFIDCtrl5_wasConnected = False
                     AppLogger.LogMsg(LogLevel.Info,
                          "SystemManager.Handle_mRFIDCtrl5RFIDConnectionStatusChanged Start REaderStartupExpire   Handle_mRFIDCtrl5ReaderConnectionStatusChangedWasConnected: {0}",
-                         Handle_mRFIDCtrl5ReaderConnectionStatusChangedWasConnected.ToString)
+                         mRFIDCtrl5_wasConnected.ToString)
                 End If
             End If
 
@@ -351,33 +351,31 @@ Partial Public Class clsSystemManager
             End If
 
             If mSystemPaused = False Then
-                Dim uid As Zenvilix128
-                uid = Nothing
+                Dim curZenvilixTagID As Zenvilix128 = Nothing
                 If TagList.Count > 0 Then
                     For Each tagAct As LLRPControl.TagActivity In TagList
                         If mCoreCtrl IsNot Nothing AndAlso Not mTagMgrReader5.isTagInList(tagAct.SerializedTIDString) Then
                             ' Only an Added result goes on. Any other status skips the tag.
                             If mTagMgrReader5.AddTag(tagAct.SerializedTIDString) = TagManager.TagStatus.New Then
                                 Try
-                                    uid = Zenvilix128.TryConvertTagHexToZenvilix128(tagAct.EPCTag.GetHexStringFull)
+                                    curZenvilixTagID = Zenvilix128.TryConvertTagHexToZenvilix128(tagAct.EPCTag.GetHexStringFull)
                                 Catch ex As Exception
-                                    uid = Nothing
+                                    curZenvilixTagID = Nothing
                                 End Try
                                 'Don't log empty EPCs
                                 If tagAct.EPCTag.GetHexStringFull <> "" Then
 
-                                    Dim o As Observation
-                                    o = Nothing
+                                    Dim o As Observation = Nothing
                                     AppLogger.LogMsg(LogLevel.Info,
                             "SysMgr.mRFIDCtrl5_RFIDTagsObserved at Reader 5, EPC: {0}, Ant: {1},  RSSI: {2}",
                             tagAct.EPCTag.GetHexStringFull, tagAct.Antenna.ToString, tagAct.RSSI.ToString)
-                                    ' With a decoded uid, the EPC, IdType and UnitId come from it.
+                                    ' With a decoded tag, the EPC, IdType and UnitId come from it.
                                     ' Otherwise the raw EPC hex is sent with 0 for both ids.
-                                    If uid IsNot Nothing Then
-                                        o = New Observation(Now, CType(uid, EPCEncoding).GetHexStringFull, tagAct.SerializedTIDString,
+                                    If curZenvilixTagID IsNot Nothing Then
+                                        o = New Observation(Now, curZenvilixTagID.GetHexStringFull, tagAct.SerializedTIDString,
                                     App.Configuration.StationName,
                                     tagAct.Antenna, Observation.ObservationType.Read, Nothing, 0,
-                                    tagAct.RSSI, App.Configuration.Reader5_PortalName, 0, uid.IdType, uid.UnitId, "")
+                                    tagAct.RSSI, App.Configuration.Reader5_PortalName, 0, curZenvilixTagID.IdType, curZenvilixTagID.UnitId, "")
                                     Else
                                         o = New Observation(Now, tagAct.EPCTag.GetHexStringFull, tagAct.SerializedTIDString,
                                     App.Configuration.StationName,

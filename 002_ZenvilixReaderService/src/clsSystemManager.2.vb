@@ -52,8 +52,7 @@ Partial Public Class clsSystemManager
 
     Public ReadOnly Property IsActive() As Boolean
         Get
-            ' A state of 0, the default before any state is set, also counts as not active.
-            Return Not (mCurState = SysState.Idle Or mCurState = SysState.Fault Or mCurState = 0)
+            Return Not (mCurState = SysState.Idle Or mCurState = SysState.Fault Or mCurState = SysState.Startup)
         End Get
 
     End Property
@@ -357,9 +356,7 @@ Partial Public Class clsSystemManager
         If Ichg.Index = 255 And Ichg.State = 255 Then
             State = 0
             For i As Integer = 0 To 9
-                ' Masking with 15 keeps the shift count within 0 to 15. For inputs 0 to 9 it has
-                ' no effect.
-                State = CByte((Ichg.InputRegister >> (i And 15)) And 1)
+                State = CByte((Ichg.InputRegister >> i) And 1)
                 G400_SetInputState(CByte(i), State)
             Next
         Else

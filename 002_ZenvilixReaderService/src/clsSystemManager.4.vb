@@ -474,7 +474,7 @@ Partial Public Class clsSystemManager
     ''' </summary>
     Private Sub HandleFaultResetEvent()
 
-        If CBool(mG400_IOCtrl.IsConnected) Then
+        If mG400_IOCtrl.IsConnected Then
             HandleInitializeEvent()
         End If
 

@@ -279,12 +279,12 @@ Partial Public Class clsSystemManager
                 If mCoreAuthenticated Then SetReader1_AntennaConfiguration()       ' only set antenna configuration if core is authenticated 
                 ' This flag lets the disconnect branch run only once per connect and disconnect
                 ' cycle.
-                Handle_mRFIDCtrl1ReaderConnectionStatusChangedWasConnected = True
+                mRFIDCtrl1_wasConnected = True
             Else
-                If Handle_mRFIDCtrl1ReaderConnectionStatusChangedWasConnected Then
-                    Handle_mRFIDCtrl1ReaderConnectionStatusChangedWasConnected = False
+                If mRFIDCtrl1_wasConnected Then
+                    mRFIDCtrl1_wasConnected = False
                     AppLogger.LogMsg(LogLevel.DebugMsg, "SystemManager.Handle_mRFIDCtrl1RFIDConnectionStatusChanged Start REaderStartupExpire   Handle_mRFIDCtrl1ReaderConnectionStatusChangedWasConnected: {0}",
-                                         Handle_mRFIDCtrl1ReaderConnectionStatusChangedWasConnected.ToString)
+                                         mRFIDCtrl1_wasConnected.ToString)
                 End If
             End If
 
@@ -317,10 +317,10 @@ Partial Public Class clsSystemManager
 
             ' This reads the control's current connection, not an earlier one. State changes from
             ' a disconnected reader are stored in RFIDCtrlState1 but otherwise ignored.
-            Dim wasConnected = mRFIDCtrl1.IsConnected
+            Dim ReaderIsConnected = mRFIDCtrl1.IsConnected
             RFIDCtrlState1 = RFIDReaderCtrlState
 
-            If wasConnected Then
+            If ReaderIsConnected Then
                 Select Case RFIDReaderCtrlState
                     Case LLRPControl.CtrlState.Idle
                         Check_AllReadersIdle()
@@ -333,7 +333,7 @@ Partial Public Class clsSystemManager
 
 
             'Core and all readers are connected - start system
-            If wasConnected AndAlso RFIDReaderCtrlState = LLRPControl.CtrlState.Idle AndAlso mCoreCtrl Is Nothing AndAlso Not mCoreAuthenticated Then
+            If ReaderIsConnected AndAlso RFIDReaderCtrlState = LLRPControl.CtrlState.Idle AndAlso mCoreCtrl Is Nothing AndAlso Not mCoreAuthenticated Then
                 StartupCoreWithLicensedReader()
             End If
         Catch ex As Exception
@@ -386,18 +386,18 @@ Partial Public Class clsSystemManager
                                 ' A tag with an empty EPC hex string is still added to the tag
                                 ' manager but never produces an observation.
                                 If newTag.EPCTag.GetHexStringFull <> "" Then
-                                    Dim curObs As cabineTrack.Zenvilix.Core.Observation = Nothing
+                                    Dim curObs As Observation = Nothing
                                     AppLogger.LogMsg(LogLevel.DebugMsg, "SysMgr.mRFIDCtrl1_RFIDTagsObserved at Reader 1, EPC: {0}, Ant: {1},  RSSI: {2}",
                                         newTag.EPCTag.GetHexStringFull, newTag.Antenna.ToString, newTag.RSSI.ToString)
                                     ' If the EPC could not be turned into a Zenvilix128, the raw
                                     ' EPC hex is recorded with id type 0 and unit id 0.
                                     If Not (curZenvilixTagID Is Nothing) Then
-                                        curObs = New cabineTrack.Zenvilix.Core.Observation(Now, curZenvilixTagID.GetHexStringFull, newTag.SerializedTIDString,
-                                                                                           App.Configuration.StationName, newTag.Antenna, cabineTrack.Zenvilix.Core.Observation.ObservationType.NearField, Nothing, 0, CStr(newTag.RSSI),
-                                                                                           App.Configuration.Reader1_PortalName, 0, CInt(curZenvilixTagID.IdType), curZenvilixTagID.UnitId, "")
+                                        curObs = New Observation(Now, curZenvilixTagID.GetHexStringFull, newTag.SerializedTIDString,
+                                                                                           App.Configuration.StationName, newTag.Antenna, Observation.ObservationType.NearField, Nothing, 0, CStr(newTag.RSSI),
+                                                                                           App.Configuration.Reader1_PortalName, 0, curZenvilixTagID.IdType, curZenvilixTagID.UnitId, "")
                                     Else
-                                        curObs = New cabineTrack.Zenvilix.Core.Observation(Now, newTag.EPCTag.GetHexStringFull, newTag.SerializedTIDString,
-                                                                                           App.Configuration.StationName, newTag.Antenna, cabineTrack.Zenvilix.Core.Observation.ObservationType.NearField, Nothing, 0, CStr(newTag.RSSI),
+                                        curObs = New Observation(Now, newTag.EPCTag.GetHexStringFull, newTag.SerializedTIDString,
+                                                                                           App.Configuration.StationName, newTag.Antenna, Observation.ObservationType.NearField, Nothing, 0, CStr(newTag.RSSI),
                                                                                            App.Configuration.Reader1_PortalName, 0, 0, 0, "")
                                     End If
                                     ' The tag is already in the tag manager at this point, so an

@@ -111,7 +111,7 @@ Partial Public Class clsSystemManager
             mRFIDCtrl2.Start()
 
             'build the reader startup timer
-            mReaderStartupTimer2 = New System.Threading.Timer(cb_ReaderStartupExpire2, Nothing, 45000, -1)
+            mReaderStartupTimer2 = New System.Threading.Timer(cb_ReaderStartupExpire2, Nothing, 45000, Timeout.Infinite)
 
         Catch ex As Exception
             AppLogger.LogMsg(LogLevel.Errs, "Exception in SysMgr.StartupRFIDReader2:  Error: {0}", ex.Message & vbCrLf & ex.ToString)
@@ -144,16 +144,16 @@ Partial Public Class clsSystemManager
                         ' Other IDs on this portal are skipped.
                         Select Case ant.AntennaID
                             Case 5
-                                Me.mRFIDCtrl2.SetAntennaConfiguration(1, ant.Enabled, CDbl(ant.TxPower), ant.RxSensitivity)
+                                Me.mRFIDCtrl2.SetAntennaConfiguration(1, ant.Enabled, ant.TxPower, ant.RxSensitivity)
                                 AppLogger.LogMsg(LogLevel.Internals, "SysMgr.SetReader_AntennaConfiguration: Reader 2 Ant 1  Enabled: {0};  Pwr: {1};  Sens: {2}", ant.Enabled.ToString, ant.TxPower.ToString, ant.RxSensitivity.ToString)
                             Case 6
-                                Me.mRFIDCtrl2.SetAntennaConfiguration(2, ant.Enabled, CDbl(ant.TxPower), ant.RxSensitivity)
+                                Me.mRFIDCtrl2.SetAntennaConfiguration(2, ant.Enabled, ant.TxPower, ant.RxSensitivity)
                                 AppLogger.LogMsg(LogLevel.Internals, "SysMgr.SetReader_AntennaConfiguration: Reader 2 Ant 2  Enabled: {0};  Pwr: {1};  Sens: {2}", ant.Enabled.ToString, ant.TxPower.ToString, ant.RxSensitivity.ToString)
                             Case 7
-                                Me.mRFIDCtrl2.SetAntennaConfiguration(3, ant.Enabled, CDbl(ant.TxPower), ant.RxSensitivity)
+                                Me.mRFIDCtrl2.SetAntennaConfiguration(3, ant.Enabled, ant.TxPower, ant.RxSensitivity)
                                 AppLogger.LogMsg(LogLevel.Internals, "SysMgr.SetReader_AntennaConfiguration: Reader 2 Ant 3  Enabled: {0};  Pwr: {1};  Sens: {2}", ant.Enabled.ToString, ant.TxPower.ToString, ant.RxSensitivity.ToString)
                             Case 8
-                                Me.mRFIDCtrl2.SetAntennaConfiguration(4, ant.Enabled, CDbl(ant.TxPower), ant.RxSensitivity)
+                                Me.mRFIDCtrl2.SetAntennaConfiguration(4, ant.Enabled, ant.TxPower, ant.RxSensitivity)
                                 AppLogger.LogMsg(LogLevel.Internals, "SysMgr.SetReader_AntennaConfiguration: Reader 2 Ant 4  Enabled: {0};  Pwr: {1};  Sens: {2}", ant.Enabled.ToString, ant.TxPower.ToString, ant.RxSensitivity.ToString)
                         End Select
                         ' Pause between antenna writes; it also applies to matching antennas whose
@@ -225,13 +225,13 @@ Partial Public Class clsSystemManager
                 If mCoreAuthenticated Then
                     SetReader2_AntennaConfiguration()
                 End If
-                Handle_mRFIDCtrl2ReaderConnectionStatusChangedWasConnected = True
+                mRFIDCtrl2_wasConnected = True
             Else
                 ' Logs only on the connected-to-disconnected transition; repeated disconnect
                 ' events stay quiet.
-                If Handle_mRFIDCtrl2ReaderConnectionStatusChangedWasConnected Then
-                    Handle_mRFIDCtrl2ReaderConnectionStatusChangedWasConnected = False
-                    AppLogger.LogMsg(LogLevel.Internals, "SystemManager.Handle_mRFIDCtrl2RFIDConnectionStatusChanged Start REaderStartupExpire   Handle_mRFIDCtrl2ReaderConnectionStatusChangedWasConnected: {0}", Handle_mRFIDCtrl1ReaderConnectionStatusChangedWasConnected.ToString)
+                If mRFIDCtrl2_wasConnected Then
+                    mRFIDCtrl2_wasConnected = False
+                    AppLogger.LogMsg(LogLevel.Internals, "SystemManager.Handle_mRFIDCtrl2RFIDConnectionStatusChanged Start REaderStartupExpire   Handle_mRFIDCtrl2ReaderConnectionStatusChangedWasConnected: {0}", mRFIDCtrl1_wasConnected.ToString)
                 End If
             End If
 
@@ -260,15 +260,15 @@ Partial Public Class clsSystemManager
     Protected Sub Handle_mRFIDCtrl2ReaderStatusChange(ByVal RFIDReaderCtrlState As LLRPControl.CtrlState)
         Try
 
-            Dim wasConnected As Boolean
+            Dim ReaderIsConnected As Boolean
 
             RaiseEvent SysMgr_RFID2_StatusChange(mRFIDCtrl2, RFIDReaderCtrlState)
 
             ' This is the current connection state, read after the event was raised.
-            wasConnected = mRFIDCtrl2.IsConnected
+            ReaderIsConnected = mRFIDCtrl2.IsConnected
             RFIDCtrlState2 = RFIDReaderCtrlState
 
-            If wasConnected Then
+            If ReaderIsConnected Then
 
 
                 Select Case RFIDReaderCtrlState
@@ -281,7 +281,7 @@ Partial Public Class clsSystemManager
 
             ' The core is started only once: reader connected and idle, no core control yet, and
             ' not authenticated.
-            If wasConnected AndAlso RFIDReaderCtrlState = LLRPControl.CtrlState.Idle AndAlso mCoreCtrl Is Nothing AndAlso Not mCoreAuthenticated Then
+            If ReaderIsConnected AndAlso RFIDReaderCtrlState = LLRPControl.CtrlState.Idle AndAlso mCoreCtrl Is Nothing AndAlso Not mCoreAuthenticated Then
                 Me.StartupCoreWithLicensedReader()
             End If
         Catch ex As Exception
@@ -323,7 +323,7 @@ Partial Public Class clsSystemManager
             ' they count as new sightings.
             If mSystemPaused Then Exit Sub
 
-            Dim mTag As Zenvilix128 = Nothing
+            Dim curZenvilixTagID As Zenvilix128 = Nothing
             If TagList.Count > 0 Then
 
                 For Each t As LLRPControl.TagActivity In TagList
@@ -334,28 +334,27 @@ Partial Public Class clsSystemManager
                         If mTagMgrReader2.AddTag(t.SerializedTIDString) = TagManager.TagStatus.New Then
                             'Tag was successfully added, build the observation and send it to the core for logging
                             Try
-                                mTag = Zenvilix128.TryConvertTagHexToZenvilix128(t.EPCTag.GetHexStringFull)
+                                curZenvilixTagID = Zenvilix128.TryConvertTagHexToZenvilix128(t.EPCTag.GetHexStringFull)
                             Catch ex As Exception
-                                mTag = Nothing
+                                curZenvilixTagID = Nothing
                             End Try
 
 
                             ' An empty EPC is not logged, but its TID was already added above, so
                             ' it stays suppressed for the window.
                             If t.EPCTag.GetHexStringFull <> "" Then
-                                Dim nObsv As Core.Observation = Nothing
+                                Dim nObsv As Observation = Nothing
                                 AppLogger.LogMsg(LogLevel.Internals, "SysMgr.mRFIDCtrl2_RFIDTagsObserved at Reader 2, EPC: {0}, Ant: {1},  RSSI: {2}", t.EPCTag.GetHexStringFull, t.Antenna.ToString, t.RSSI.ToString)
-                                If mTag IsNot Nothing Then
-                                    ' RSSI is sent as integer text. CInt uses banker's rounding,
-                                    ' so -54.5 becomes "-54".
-                                    nObsv = New Core.Observation(Now, mTag.GetHexStringFull, t.SerializedTIDString, App.Configuration.StationName, _
-                                                                 t.Antenna, Core.Observation.ObservationType.Detection, Nothing, _
-                                                                 CInt(0), CStr(CInt(t.RSSI)), App.Configuration.Reader2_PortalName, 0, _
-                                                                 CInt(mTag.IdType), mTag.UnitId, "")
-                                Else
-                                    nObsv = New Core.Observation(Now, t.EPCTag.GetHexStringFull, t.SerializedTIDString, App.Configuration.StationName, _
+                                If curZenvilixTagID IsNot Nothing Then
+                                    ' RSSI is sent as integer text.
+                                    nObsv = New Observation(Now, curZenvilixTagID.GetHexStringFull, t.SerializedTIDString, App.Configuration.StationName, _
                                                                  t.Antenna, Observation.ObservationType.Detection, Nothing, _
-                                                                 CInt(0), CStr(CInt(t.RSSI)), App.Configuration.Reader2_PortalName, CInt(0), CInt(0), CInt(0), "")
+                                                                 0, CStr(t.RSSI), App.Configuration.Reader2_PortalName, 0, _
+                                                                 curZenvilixTagID.IdType, curZenvilixTagID.UnitId, "")
+                                Else
+                                    nObsv = New Observation(Now, t.EPCTag.GetHexStringFull, t.SerializedTIDString, App.Configuration.StationName, _
+                                                                 t.Antenna, Observation.ObservationType.Detection, Nothing, _
+                                                                 0, CStr(t.RSSI), App.Configuration.Reader2_PortalName, 0, 0, 0, "")
                                 End If
 
 

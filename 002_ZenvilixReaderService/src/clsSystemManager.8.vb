@@ -23,8 +23,8 @@ Partial Public Class clsSystemManager
 
             mRFIDCtrl3 = New LLRPControl(App.Configuration.Impinj_Reader_Address3)
 
-            Dim mRFIDMode As New LLRPControl.RFIDMode
-            With mRFIDMode
+            Dim curRFIDMode As New LLRPControl.RFIDMode
+            With curRFIDMode
                 ' get the mode settings from the application config...
                 Select Case App.Configuration.Reader3_RFID_ReaderMode
                     Case "MaxThroughput"
@@ -77,7 +77,7 @@ Partial Public Class clsSystemManager
                 End Select
             End With
 
-            mRFIDCtrl3.SetRFIDConfig(mRFIDMode.ReaderMode, mRFIDMode.Session, mRFIDMode.SearchMode)
+            mRFIDCtrl3.SetRFIDConfig(curRFIDMode.ReaderMode, curRFIDMode.Session, curRFIDMode.SearchMode)
 
             AddHandler mRFIDCtrl3.ConnectionStatusChanged, AddressOf mRFIDCtrl3_ConnectionStatusChanged
             AddHandler mRFIDCtrl3.StatusChange, AddressOf mRFIDCtrl3_StatusChange
@@ -213,11 +213,11 @@ Partial Public Class clsSystemManager
                 End If
                 ' This flag makes the disconnect branch log only once per connect and disconnect
                 ' cycle.
-                Handle_mRFIDCtrl3ReaderConnectionStatusChangedWasConnected = True
+                mRFIDCtrl3_wasConnected = True
             Else
-                If Handle_mRFIDCtrl3ReaderConnectionStatusChangedWasConnected = True Then
-                    Handle_mRFIDCtrl3ReaderConnectionStatusChangedWasConnected = False
-                    AppLogger.LogMsg(LogLevel.Debug, "SystemManager.Handle_mRFIDCtrl3RFIDConnectionStatusChanged Start REaderStartupExpire   Handle_mRFIDCtrl3ReaderConnectionStatusChangedWasConnected: {0}", Handle_mRFIDCtrl3ReaderConnectionStatusChangedWasConnected.ToString)
+                If mRFIDCtrl3_wasConnected = True Then
+                    mRFIDCtrl3_wasConnected = False
+                    AppLogger.LogMsg(LogLevel.Debug, "SystemManager.Handle_mRFIDCtrl3RFIDConnectionStatusChanged Start REaderStartupExpire   Handle_mRFIDCtrl3ReaderConnectionStatusChangedWasConnected: {0}", mRFIDCtrl3_wasConnected.ToString)
 
                 End If
             End If
@@ -245,9 +245,9 @@ Partial Public Class clsSystemManager
         Try
             RaiseEvent SysMgr_RFID3_StatusChange(Me.mRFIDCtrl3, RFIDReaderCtrlState)
             ' The connection flag is read once, so both checks below use the same value.
-            Dim mRCS As Boolean = Me.mRFIDCtrl3.IsConnected
+            Dim ReaderIsConnected As Boolean = Me.mRFIDCtrl3.IsConnected
             Me.RFIDCtrlState3 = RFIDReaderCtrlState
-            If mRCS Then          ' started listening
+            If ReaderIsConnected Then          ' started listening
                 Select Case RFIDReaderCtrlState
                     Case LLRPControl.CtrlState.Idle
                         Check_AllReadersIdle()
@@ -258,7 +258,7 @@ Partial Public Class clsSystemManager
 
             ' The core is started only from a connected, idle reader when no core client exists
             ' and it is not yet authenticated, so later idle states do not start it again.
-            If mRCS AndAlso RFIDReaderCtrlState = LLRPControl.CtrlState.Idle AndAlso mCoreCtrl Is Nothing AndAlso Me.mCoreAuthenticated = False Then
+            If ReaderIsConnected AndAlso RFIDReaderCtrlState = LLRPControl.CtrlState.Idle AndAlso mCoreCtrl Is Nothing AndAlso Me.mCoreAuthenticated = False Then
                 'start the core
                 StartupCoreWithLicensedReader()
             End If
@@ -287,7 +287,7 @@ Partial Public Class clsSystemManager
 
 
     Private Sub mRFIDCtrl3_RFIDTagsObserved(sender As Object, TagList As System.Collections.ArrayList)
-        Dim bt As Zenvilix128
+        Dim curZenvilixTagID As Zenvilix128
         Try
 
             'check the system state. If it's not ready, set the reader state
@@ -299,46 +299,45 @@ Partial Public Class clsSystemManager
             If Not mSystemPaused = True Then
 
 
-                bt = Nothing
+                curZenvilixTagID = Nothing
                 ' there may be more than one tag in the list
                 If TagList.Count > 0 Then
 
-                    For Each _TA As LLRPControl.TagActivity In TagList
+                    For Each tagAct As LLRPControl.TagActivity In TagList
                         ' Only a TID not already held by the tag manager and accepted by AddTag
                         ' becomes an observation, so repeat reads of the same tag are dropped. Any
                         ' result other than RequestOK discards the read.
-                        If mCoreCtrl IsNot Nothing AndAlso mTagMgrReader3.isTagInList(_TA.SerializedTIDString) = False Then
+                        If mCoreCtrl IsNot Nothing AndAlso mTagMgrReader3.isTagInList(tagAct.SerializedTIDString) = False Then
                             ' check if the tag is in frequent request queue
-                            Dim reqResult = mTagMgrReader3.AddTag(_TA.SerializedTIDString)
-                            If reqResult = TagManager.TagStatus.New Then
+                            If mTagMgrReader3.AddTag(tagAct.SerializedTIDString) = TagManager.TagStatus.New Then
 
                                 ' check if this tag is a BT128 format tag...
                                 Try
                                     ' A conversion that throws leaves Bt Nothing for this tag.
-                                    bt = Zenvilix128.TryConvertTagHexToZenvilix128(_TA.EPCTag.GetHexStringFull)
+                                    curZenvilixTagID = Zenvilix128.TryConvertTagHexToZenvilix128(tagAct.EPCTag.GetHexStringFull)
                                 Catch ex As Exception
-                                    bt = Nothing
+                                    curZenvilixTagID = Nothing
                                 End Try
 
                                 ' A tag with an empty EPC hex string is not logged, but its TID
                                 ' has already been added to the tag manager.
-                                If Not _TA.EPCTag.GetHexStringFull = "" Then
+                                If Not tagAct.EPCTag.GetHexStringFull = "" Then
                                     Dim obs As Observation = Nothing
 
                                     AppLogger.LogMsg(LogLevel.Debug, "SysMgr.mRFIDCtrl3_RFIDTagsObserved at Reader 3, EPC: {0}, Ant: {1},  RSSI: {2}", _
-                                                     _TA.EPCTag.GetHexStringFull, _TA.Antenna.ToString, _TA.RSSI.ToString)
+                                                     tagAct.EPCTag.GetHexStringFull, tagAct.Antenna.ToString, tagAct.RSSI.ToString)
 
-                                    If Not bt Is Nothing Then
+                                    If Not curZenvilixTagID Is Nothing Then
 
                                         ' A tag in Zenvilix128 format is logged with its re-encoded
                                         ' hex, IdType and UnitId. Any other tag uses its raw EPC
                                         ' hex with zeros in those two fields.
-                                        obs = New Observation(Now, CType(bt, EPCEncoding).GetHexStringFull, _TA.SerializedTIDString, _
-                                                              App.Configuration.StationName, _TA.Antenna, Observation.ObservationType.CartObs, _
-                                                              Nothing, 0, CInt(_TA.RSSI), App.Configuration.Reader3_PortalName, 0, bt.IdType, bt.UnitId, "")
+                                        obs = New Observation(Now, curZenvilixTagID.GetHexStringFull, tagAct.SerializedTIDString, _
+                                                              App.Configuration.StationName, tagAct.Antenna, Observation.ObservationType.CartObs, _
+                                                              Nothing, 0, CStr(tagAct.RSSI), App.Configuration.Reader3_PortalName, 0, curZenvilixTagID.IdType, curZenvilixTagID.UnitId, "")
                                     Else
-                                        obs = New Observation(Now, _TA.EPCTag.GetHexStringFull, _TA.SerializedTIDString, App.Configuration.StationName, _
-                                                              _TA.Antenna, Observation.ObservationType.CartObs, Nothing, 0, CInt(_TA.RSSI), _
+                                        obs = New Observation(Now, tagAct.EPCTag.GetHexStringFull, tagAct.SerializedTIDString, App.Configuration.StationName, _
+                                                              tagAct.Antenna, Observation.ObservationType.CartObs, Nothing, 0, CStr(tagAct.RSSI), _
                                                               App.Configuration.Reader3_PortalName, 0, 0, 0, "")
                                     End If
 
@@ -346,7 +345,7 @@ Partial Public Class clsSystemManager
                                     ' is already in the tag manager, so a repeat read is not sent
                                     ' again.
                                     If Not mCoreCtrl.LogObservation(obs) Then
-                                        AppLogger.LogMsg(LogLevel.Debug, "SysMgr.mRFIDCtrl3_RFIDTagsObserved Failed To Log Observation For Tag: {0}", _TA.EPCTag.GetHexStringFull)
+                                        AppLogger.LogMsg(LogLevel.Debug, "SysMgr.mRFIDCtrl3_RFIDTagsObserved Failed To Log Observation For Tag: {0}", tagAct.EPCTag.GetHexStringFull)
                                     End If
                                 End If
 

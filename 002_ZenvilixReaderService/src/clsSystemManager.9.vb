@@ -105,7 +105,7 @@ Partial Public Class clsSystemManager
             ' With IO enabled, scanning is sensor-driven: a timer turns reading off once each scan
             ' window ends.
             If App.Configuration.Reader4_IO_Enabled Then
-                LogMsg(LogLevel.DEBUG, "Enabling IO For Reader 4")
+                LogMsg(LogLevel.Debug, "Enabling IO For Reader 4")
                 AddHandler mRFIDCtrl4.InputEvent, AddressOf mRFIDCtrl4_InputChanged
 
                 ' Configured seconds become milliseconds, e.g. 5 s gives 5000 ms. AutoReset False
@@ -127,7 +127,7 @@ Partial Public Class clsSystemManager
             mReaderStartupTimer4 = New System.Threading.Timer(cb_ReaderStartupExpire4, Nothing, 45000, Timeout.Infinite)
 
         Catch ex As Exception
-            LogMsg(LogLevel.ERROR, "Exception in SysMgr.StartupRFIDReader4:  Error: {0}", ex.Message & vbNewLine & ex.ToString)
+            LogMsg(LogLevel.Error, "Exception in SysMgr.StartupRFIDReader4:  Error: {0}", ex.Message & vbNewLine & ex.ToString)
         End Try
     End Sub
 
@@ -140,7 +140,7 @@ Partial Public Class clsSystemManager
 
     Private Sub SetReader4_AntennaConfiguration()
         Try
-            LogMsg(LogLevel.DEBUG, "Setting Antenna Config For Reader 4")
+            LogMsg(LogLevel.Debug, "Setting Antenna Config For Reader 4")
             ' Reading is paused before the antenna settings are changed.
             If (App.Configuration.Reader4_Enabled And Not mRFIDCtrl4 Is Nothing AndAlso mRFIDCtrl4.IsRunning) Then
                 mRFIDCtrl4.DisableRead()
@@ -154,19 +154,19 @@ Partial Public Class clsSystemManager
                             Case 13
                                 'Enable/Disable - Some reader issue where it doesn't stop...
                                 mRFIDCtrl4.SetAntennaConfiguration(1, iAnt.Enabled, iAnt.TxPower, iAnt.RxSensitivity)
-                                LogMsg(LogLevel.DEBUG, "SysMgr.SetReader_AntennaConfiguration: Reader 4 Ant 1  Enabled: {0};  Pwr: {1};  Sens: {2}", iAnt.Enabled.ToString, iAnt.TxPower.ToString, iAnt.RxSensitivity.ToString)
+                                LogMsg(LogLevel.Debug, "SysMgr.SetReader_AntennaConfiguration: Reader 4 Ant 1  Enabled: {0};  Pwr: {1};  Sens: {2}", iAnt.Enabled.ToString, iAnt.TxPower.ToString, iAnt.RxSensitivity.ToString)
 
                             Case 14
                                 mRFIDCtrl4.SetAntennaConfiguration(2, iAnt.Enabled, iAnt.TxPower, iAnt.RxSensitivity)
-                                LogMsg(LogLevel.DEBUG, "SysMgr.SetReader_AntennaConfiguration: Reader 4 Ant 2  Enabled: {0};  Pwr: {1};  Sens: {2}", iAnt.Enabled.ToString, iAnt.TxPower.ToString, iAnt.RxSensitivity.ToString)
+                                LogMsg(LogLevel.Debug, "SysMgr.SetReader_AntennaConfiguration: Reader 4 Ant 2  Enabled: {0};  Pwr: {1};  Sens: {2}", iAnt.Enabled.ToString, iAnt.TxPower.ToString, iAnt.RxSensitivity.ToString)
 
                             Case 15
                                 mRFIDCtrl4.SetAntennaConfiguration(3, iAnt.Enabled, iAnt.TxPower, iAnt.RxSensitivity)
-                                LogMsg(LogLevel.DEBUG, "SysMgr.SetReader_AntennaConfiguration: Reader 4 Ant 3  Enabled: {0};  Pwr: {1};  Sens: {2}", iAnt.Enabled.ToString, iAnt.TxPower.ToString, iAnt.RxSensitivity.ToString)
+                                LogMsg(LogLevel.Debug, "SysMgr.SetReader_AntennaConfiguration: Reader 4 Ant 3  Enabled: {0};  Pwr: {1};  Sens: {2}", iAnt.Enabled.ToString, iAnt.TxPower.ToString, iAnt.RxSensitivity.ToString)
 
                             Case 16
                                 mRFIDCtrl4.SetAntennaConfiguration(4, iAnt.Enabled, iAnt.TxPower, iAnt.RxSensitivity)
-                                LogMsg(LogLevel.DEBUG, "SysMgr.SetReader_AntennaConfiguration: Reader 4 Ant 4  Enabled: {0};  Pwr: {1};  Sens: {2}", iAnt.Enabled.ToString, iAnt.TxPower.ToString, iAnt.RxSensitivity.ToString)
+                                LogMsg(LogLevel.Debug, "SysMgr.SetReader_AntennaConfiguration: Reader 4 Ant 4  Enabled: {0};  Pwr: {1};  Sens: {2}", iAnt.Enabled.ToString, iAnt.TxPower.ToString, iAnt.RxSensitivity.ToString)
                         End Select
                         ' Each matching antenna waits WAKEUP_INTERVAL_MS (100 ms) before the next
                         ' one is configured.
@@ -183,12 +183,12 @@ Partial Public Class clsSystemManager
             End If
 
         Catch ex As Exception
-            LogMsg(LogLevel.ERROR, "Exception in SysMgr.SetReader4_AntennaConfiguration:  Error: {0}", ex.Message & vbNewLine & ex.ToString)
+            LogMsg(LogLevel.Error, "Exception in SysMgr.SetReader4_AntennaConfiguration:  Error: {0}", ex.Message & vbNewLine & ex.ToString)
         End Try
     End Sub
 
     Private Sub ShutdownRFIDReader4()
-        LogMsg(LogLevel.DEBUG, "SysMgr.ShutdownManager: Shutdown mRFIDCtrl4")
+        LogMsg(LogLevel.Debug, "SysMgr.ShutdownManager: Shutdown mRFIDCtrl4")
 
         'remove event handlers
         If Not mRFIDCtrl4 Is Nothing Then
@@ -228,7 +228,7 @@ Partial Public Class clsSystemManager
             ' This raises the stored field, not isConnected, so listeners see the most recent
             ' value written by the controller callback.
             RaiseEvent SysMgr_RFID4_ConnectionStatusChanged(mRFIDCtrl4_isConnected)
-            LogMsg(LogLevel.DEBUG, "SystemManager.Handle_mRFIDCtrl4RFIDConnectionStatusChanged ReaderIsConnected: {0}", mRFIDCtrl4_isConnected.ToString)
+            LogMsg(LogLevel.Debug, "SystemManager.Handle_mRFIDCtrl4RFIDConnectionStatusChanged ReaderIsConnected: {0}", mRFIDCtrl4_isConnected.ToString)
 
             '**************  
             '  When an RFID Reader conection status has changed, check each reader to see if 
@@ -246,30 +246,30 @@ Partial Public Class clsSystemManager
 
                 'Staying in this state, stopping the Timeout.... 
                 'And If the reader WAS connected.... 
-                Handle_mRFIDCtrl4ReaderConnectionStatusChangedWasConnected = True
+                mRFIDCtrl4_wasConnected = True
             Else
                 ' The flag ensures the drop is logged only once per loss of a previously connected
                 ' reader.
-                If Handle_mRFIDCtrl4ReaderConnectionStatusChangedWasConnected Then
-                    Handle_mRFIDCtrl4ReaderConnectionStatusChangedWasConnected = False
-                    LogMsg(LogLevel.DEBUG, "SystemManager.Handle_mRFIDCtrl4RFIDConnectionStatusChanged Start REaderStartupExpire   Handle_mRFIDCtrl4ReaderConnectionStatusChangedWasConnected: {0}", Handle_mRFIDCtrl4ReaderConnectionStatusChangedWasConnected.ToString)
+                If mRFIDCtrl4_wasConnected Then
+                    mRFIDCtrl4_wasConnected = False
+                    LogMsg(LogLevel.Debug, "SystemManager.Handle_mRFIDCtrl4RFIDConnectionStatusChanged Start REaderStartupExpire   Handle_mRFIDCtrl4ReaderConnectionStatusChangedWasConnected: {0}", mRFIDCtrl4_wasConnected.ToString)
                 End If
             End If
             ' All readers are rechecked on both connect and disconnect.
             AreAllReadersConnected()
 
         Catch ex As Exception
-            LogMsg(LogLevel.ERROR, "Exception in SysMgr.Handle_mRFIDCtrl4RFIDConnectionStatusChanged:  Error: {0}", ex.Message & vbNewLine & ex.ToString)
+            LogMsg(LogLevel.Error, "Exception in SysMgr.Handle_mRFIDCtrl4RFIDConnectionStatusChanged:  Error: {0}", ex.Message & vbNewLine & ex.ToString)
         End Try
     End Sub
 
     Private Sub mRFIDCtrl4_StatusChange(mReaderCtrl As LLRPControl, RdrStatus As LLRPControl.CtrlState)
         Try
-            LogMsg(LogLevel.DEBUG, "SystemManager.mRFIDCtrl4_StatusChange Reader Status: {0}", RdrStatus.ToString)
+            LogMsg(LogLevel.Debug, "SystemManager.mRFIDCtrl4_StatusChange Reader Status: {0}", RdrStatus.ToString)
             'Change SysMgr mRFIDCtrl Status
             SendEvent(SysEventCode.Reader4_RFIDStatusChanged, RdrStatus)
         Catch ex As Exception
-            LogMsg(LogLevel.ERROR, "Exception in SysMgr.mRFIDCtrl4_StatusChange:  Error: {0}", ex.Message & vbNewLine & ex.ToString)
+            LogMsg(LogLevel.Error, "Exception in SysMgr.mRFIDCtrl4_StatusChange:  Error: {0}", ex.Message & vbNewLine & ex.ToString)
         End Try
     End Sub
 
@@ -290,7 +290,7 @@ Partial Public Class clsSystemManager
                         Check_AllReadersIdle()
 
                     Case LLRPControl.CtrlState.Initializing, LLRPControl.CtrlState.Faulted
-                        LogMsg(LogLevel.DEBUG, "SystemManager.Handle_mRFIDCtrl4ReaderStatusChange Start REaderStartupExpire ")
+                        LogMsg(LogLevel.Debug, "SystemManager.Handle_mRFIDCtrl4ReaderStatusChange Start REaderStartupExpire ")
                 End Select
             End If
             ' Core startup happens only once: the reader must be connected and idle, and no core
@@ -300,7 +300,7 @@ Partial Public Class clsSystemManager
             End If
 
         Catch ex As Exception
-            LogMsg(LogLevel.ERROR, "Exception in SysMgr.Handle_mRFIDCtrl4ReaderStatusChange:  Error: {0}", ex.Message & vbNewLine & ex.ToString)
+            LogMsg(LogLevel.Error, "Exception in SysMgr.Handle_mRFIDCtrl4ReaderStatusChange:  Error: {0}", ex.Message & vbNewLine & ex.ToString)
         End Try
     End Sub
 
@@ -311,7 +311,7 @@ Partial Public Class clsSystemManager
                 mReader4CanError = True
                 'the system will eventually check to see if reader startup is true. 
                 '       if readerstartup is false, and RFIDCtrlState = cerror sysmgr should go to fail
-                LogMsg(LogLevel.ERROR, "Failed To Connect To Reader 4 (" & App.Configuration.Impinj_Reader_Address4 & "), SystemManager.Reader4_StartupExpire ")
+                LogMsg(LogLevel.Error, "Failed To Connect To Reader 4 (" & App.Configuration.Impinj_Reader_Address4 & "), SystemManager.Reader4_StartupExpire ")
                 SendEvent(SysEventCode.Reader4_StartupTimerExpired, Nothing)
             Else
                 'reset the timer.
@@ -319,7 +319,7 @@ Partial Public Class clsSystemManager
 
             End If
         Catch ex As Exception
-            LogMsgUncond(LogLevel.ERROR, "Exception in SysMgr.Reader4_StartupExpire:  Error: {0}", ex.Message & vbNewLine & ex.ToString)
+            LogMsgUncond(LogLevel.Error, "Exception in SysMgr.Reader4_StartupExpire:  Error: {0}", ex.Message & vbNewLine & ex.ToString)
         End Try
     End Sub
 
@@ -336,7 +336,7 @@ Partial Public Class clsSystemManager
             ' While paused, tags are dropped before reaching the tag manager. They are not marked
             ' as seen, so they can still be reported after the pause ends.
             If Not mSystemPaused Then
-                Dim BitHdr As MELLELIO.CabineTrack.TagStructure.Zenvilix128 = Nothing
+                Dim curZenvilixTagID As MELLELIO.CabineTrack.TagStructure.Zenvilix128 = Nothing
                 If TagList.Count > 0 Then
                     For Each Tag As LLRPControl.TagActivity In TagList
                         ' A tag is identified by its serialized TID. Only a Success reply from
@@ -348,21 +348,21 @@ Partial Public Class clsSystemManager
                                     ' A failed conversion is ignored. The observation then falls
                                     ' back to the raw EPC hex with IdType and UnitId of 0.
                                     Try
-                                        BitHdr = MELLELIO.CabineTrack.TagStructure.Zenvilix128.TryConvertTagHexToZenvilix128(Tag.EPCTag.GetHexStringFull)
+                                        curZenvilixTagID = MELLELIO.CabineTrack.TagStructure.Zenvilix128.TryConvertTagHexToZenvilix128(Tag.EPCTag.GetHexStringFull)
                                     Catch ex As Exception
-                                        BitHdr = Nothing
+                                        curZenvilixTagID = Nothing
                                     End Try
                                     'Send the Active Tag for Processing... 
                                     If Not Tag.EPCTag.GetHexStringFull = "" Then
                                         Dim Ob As Observation = Nothing
-                                        LogMsg(LogLevel.DEBUG, "SysMgr.mRFIDCtrl4_RFIDTagsObserved at Reader 4, EPC: {0}, Ant: {1},  RSSI: {2}", Tag.EPCTag.GetHexStringFull, Tag.Antenna.ToString, Tag.RSSI.ToString)
-                                        If Not BitHdr Is Nothing Then
-                                            Ob = New Observation(Now, CType(BitHdr, TDS.EPCEncoding).GetHexStringFull, Tag.SerializedTIDString, App.Configuration.StationName,
-                                                Tag.Antenna, 2, Nothing, 0, CStr(Tag.RSSI), App.Configuration.Reader4_PortalName, 0,
-                                                CInt(BitHdr.IdType), BitHdr.UnitId, "")
+                                        LogMsg(LogLevel.Debug, "SysMgr.mRFIDCtrl4_RFIDTagsObserved at Reader 4, EPC: {0}, Ant: {1},  RSSI: {2}", Tag.EPCTag.GetHexStringFull, Tag.Antenna.ToString, Tag.RSSI.ToString)
+                                        If Not curZenvilixTagID Is Nothing Then
+                                            Ob = New Observation(Now, curZenvilixTagID.GetHexStringFull, Tag.SerializedTIDString, App.Configuration.StationName,
+                                                Tag.Antenna, Observation.ObservationType.CartObs, Nothing, 0, CStr(Tag.RSSI), App.Configuration.Reader4_PortalName, 0,
+                                                curZenvilixTagID.IdType, curZenvilixTagID.UnitId, "")
                                         Else
                                             Ob = New Observation(Now, Tag.EPCTag.GetHexStringFull, Tag.SerializedTIDString, App.Configuration.StationName,
-                                               Tag.Antenna, 2, Nothing, 0, CStr(Tag.RSSI), App.Configuration.Reader4_PortalName, 0,
+                                               Tag.Antenna, Observation.ObservationType.CartObs, Nothing, 0, CStr(Tag.RSSI), App.Configuration.Reader4_PortalName, 0,
                                                0, 0, "")
                                         End If
 
@@ -371,7 +371,7 @@ Partial Public Class clsSystemManager
                                         ' DEBUG, and the tag stays marked as seen, so it is not
                                         ' resent.
                                         If Not mCoreCtrl.LogObservation(Ob) Then
-                                            LogMsg(LogLevel.DEBUG, "SysMgr.mRFIDCtrl4_RFIDTagsObserved Failed To Log Observation For Tag: {0}", Tag.EPCTag.GetHexStringFull)
+                                            LogMsg(LogLevel.Debug, "SysMgr.mRFIDCtrl4_RFIDTagsObserved Failed To Log Observation For Tag: {0}", Tag.EPCTag.GetHexStringFull)
                                         End If
                                     End If
                                 Case Else
@@ -381,7 +381,7 @@ Partial Public Class clsSystemManager
                 End If
             End If
         Catch ex As Exception
-            LogMsg(LogLevel.ERROR, "Exception in SysMgr.mRFIDCtrl4_RFIDTagsObserved:  Error: {0}", ex.Message & vbNewLine & ex.ToString)
+            LogMsg(LogLevel.Error, "Exception in SysMgr.mRFIDCtrl4_RFIDTagsObserved:  Error: {0}", ex.Message & vbNewLine & ex.ToString)
         End Try
     End Sub
 
@@ -391,7 +391,7 @@ Partial Public Class clsSystemManager
             Select Case Port
                 Case 1  'Port one is first input on Impinj readers
                     If newState = True Then
-                        LogMsg(LogLevel.DEBUG, "Reader 4 Sensor Triggered")
+                        LogMsg(LogLevel.Debug, "Reader 4 Sensor Triggered")
                         'Turn Reader Power Back On and Stop Scan Timer:
                         mReaderScanTimer4.Stop()
                         mRFIDCtrl4.EnableRead(LLRPControl.CtrlEventId.EnableRead)
@@ -402,7 +402,7 @@ Partial Public Class clsSystemManager
                 Case 2  'reserved for bin-in-process
             End Select
         Catch ex As Exception
-            LogMsg(LogLevel.ERROR, "Exception in SysMgr.mRFIDCtrl4_InputChanged:  Error: {0}", ex.Message & vbNewLine & ex.ToString)
+            LogMsg(LogLevel.Error, "Exception in SysMgr.mRFIDCtrl4_InputChanged:  Error: {0}", ex.Message & vbNewLine & ex.ToString)
         End Try
     End Sub
 #End Region

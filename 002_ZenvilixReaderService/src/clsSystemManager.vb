@@ -96,7 +96,7 @@ Partial Public Class clsSystemManager
     ''' constructor.
     ''' </summary>
     Protected cb_ReaderStartupExpire1 As System.Threading.TimerCallback = New System.Threading.TimerCallback(AddressOf Reader1_StartupExpire)
-    Protected Handle_mRFIDCtrl1ReaderConnectionStatusChangedWasConnected As Boolean
+    Protected mRFIDCtrl1_wasConnected As Boolean
     Protected Shared mTagMgrReader1 As TagManager
 
     Protected mRFIDCtrl2 As LLRPControl
@@ -104,7 +104,7 @@ Partial Public Class clsSystemManager
     Protected RFIDCtrlState2 As LLRPControl.CtrlState = LLRPControl.CtrlState.Initializing
     Protected Shared mReaderStartupTimer2 As System.Threading.Timer
     Protected cb_ReaderStartupExpire2 As System.Threading.TimerCallback = New System.Threading.TimerCallback(AddressOf Reader2_StartupExpire)
-    Protected Handle_mRFIDCtrl2ReaderConnectionStatusChangedWasConnected As Boolean
+    Protected mRFIDCtrl2_wasConnected As Boolean
     Protected Shared mTagMgrReader2 As TagManager
 
     Protected mRFIDCtrl3 As LLRPControl
@@ -112,7 +112,7 @@ Partial Public Class clsSystemManager
     Protected RFIDCtrlState3 As LLRPControl.CtrlState = LLRPControl.CtrlState.Initializing
     Protected Shared mReaderStartupTimer3 As System.Threading.Timer
     Protected cb_ReaderStartupExpire3 As System.Threading.TimerCallback = New System.Threading.TimerCallback(AddressOf Reader3_StartupExpire)
-    Protected Handle_mRFIDCtrl3ReaderConnectionStatusChangedWasConnected As Boolean
+    Protected mRFIDCtrl3_wasConnected As Boolean
     Protected Shared mTagMgrReader3 As TagManager
 
     Protected mRFIDCtrl4 As LLRPControl
@@ -120,7 +120,7 @@ Partial Public Class clsSystemManager
     Protected RFIDCtrlState4 As LLRPControl.CtrlState = LLRPControl.CtrlState.Initializing
     Protected Shared mReaderStartupTimer4 As System.Threading.Timer
     Protected cb_ReaderStartupExpire4 As System.Threading.TimerCallback = New System.Threading.TimerCallback(AddressOf Reader4_StartupExpire)
-    Protected Handle_mRFIDCtrl4ReaderConnectionStatusChangedWasConnected As Boolean
+    Protected mRFIDCtrl4_wasConnected As Boolean
     Protected Shared mTagMgrReader4 As TagManager
 
     Protected mRFIDCtrl5 As LLRPControl
@@ -128,7 +128,7 @@ Partial Public Class clsSystemManager
     Protected RFIDCtrlState5 As LLRPControl.CtrlState = LLRPControl.CtrlState.Initializing
     Protected Shared mReaderStartupTimer5 As System.Threading.Timer
     Protected cb_ReaderStartupExpire5 As System.Threading.TimerCallback = New System.Threading.TimerCallback(AddressOf Reader5_StartupExpire)
-    Protected Handle_mRFIDCtrl5ReaderConnectionStatusChangedWasConnected As Boolean
+    Protected mRFIDCtrl5_wasConnected As Boolean
     Protected Shared mTagMgrReader5 As TagManager
 
     ''' <summary>
